@@ -1,0 +1,2 @@
+Partial Public Class CalculationsInfoPage
+End Class
