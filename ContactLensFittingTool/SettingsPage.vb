@@ -296,7 +296,7 @@ Public Class SettingsPage
         cboLanguage.Font = Theme.BodyFont
         cboLanguage.Width = 260
         cboLanguage.Margin = New Padding(0, 2, 0, 10)
-        For Each language In Lang.Languages
+        For Each language As AppLanguage In Lang.Languages
             cboLanguage.Items.Add(Lang.LanguageName(language))
         Next
         ' Items were added in Lang.Languages order, so the index maps both ways. If the stored

@@ -8,7 +8,7 @@ Public MustInherit Class CardPage
 
     ''' <summary>A table with one row to lay a line of columns out in, each column kept to its share of
     ''' the width.</summary>
-    Protected Function Row(columns As Integer, percents As Single()) As TableLayoutPanel
+    Protected Function Row(columns As Integer, ParamArray percents As Single()) As TableLayoutPanel
         ' One ColumnStyle is added for each entry in percents, separately from columns, so the two
         ' have to agree.
         Dim table As New TableLayoutPanel With {

@@ -78,7 +78,9 @@ Public NotInheritable Class AdminSettings
     Public Sub SetPassword(newPassword As String)
         ' A new 16-byte random salt is made each time, so setting the same password twice
         ' stores a different hash.
-        PasswordSalt = Convert.ToBase64String(RandomNumberGenerator.GetBytes(16))
+        Dim salt(15) As Byte
+        RandomNumberGenerator.Create().GetBytes(salt)
+        PasswordSalt = Convert.ToBase64String(salt)
         ' MinimumLength is not checked here, so callers must check it before calling.
         PasswordHash = Hash(PasswordSalt & "|" & newPassword)
         Save()
@@ -93,7 +95,7 @@ Public NotInheritable Class AdminSettings
 
     Private Shared Function Hash(text As String) As String
         ' Upper-case hex of 64 characters, the same form as BuiltInHash.
-        Return Convert.ToHexString(SHA256.HashData(Encoding.UTF8.GetBytes(text)))
+        Return BitConverter.ToString(SHA256.Create().ComputeHash(Encoding.UTF8.GetBytes(text))).Replace("-", "")
     End Function
 
     Private Shared Function SameHash(a As String, b As String) As Boolean

@@ -66,8 +66,7 @@ Public Module Program
 
     <STAThread>
     Public Sub Main()
-        ' These three calls must come before the first window is created, the splash included.
-        Application.SetHighDpiMode(HighDpiMode.PerMonitorV2)
+        ' These two calls must come before the first window is created, the splash included.
         Application.EnableVisualStyles()
         Application.SetCompatibleTextRenderingDefault(False)
 

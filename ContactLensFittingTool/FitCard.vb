@@ -68,7 +68,7 @@ Public Class LogoBox
     End Sub
 
     ''' <summary>Where the logo sits when it is narrower than the box.</summary>
-    <ComponentModel.DefaultValue(HorizontalAlignment.Left)>
+    <System.ComponentModel.DefaultValue(HorizontalAlignment.Left)>
     Public Property Alignment As HorizontalAlignment
         Get
             Return _alignment

@@ -547,7 +547,7 @@ Public Class PublishUpdateDialog
             proc.Start()
             proc.BeginOutputReadLine()
             proc.BeginErrorReadLine()
-            Await proc.WaitForExitAsync()
+            Await Task.Run(Sub() proc.WaitForExit())
             Return proc.ExitCode
         End Using
     End Function
@@ -605,9 +605,9 @@ Public Class PublishUpdateDialog
             End If
 
             ' What counts is the version in the built program's file.
-            Dim builtDll = Path.Combine(outDir, "ContactLensFittingTool.dll")
+            Dim builtDll = Path.Combine(outDir, "ContactLensFittingTool.exe")
             If Not File.Exists(builtDll) Then
-                Warn("Publishing did not produce ContactLensFittingTool.dll in " & outDir)
+                Warn("Publishing did not produce ContactLensFittingTool.exe in " & outDir)
                 Return
             End If
             ' The assembly version of the published file has the final say. Any difference stops

@@ -185,7 +185,7 @@ Public Class NavRail
         ' With pad on both sides, an expanded item at 100% DPI is 216 - 16 = 200 px wide.
         Dim pad As Integer = LogicalToDeviceUnits(8)
         Dim y As Integer = TopArea
-        For Each item In _items.Where(Function(x) Not x.AtBottom)
+        For Each item As NavItem In _items.Where(Function(x) Not x.AtBottom)
             item.Bounds = New Rectangle(pad, y, Width - pad * 2, ItemHeight)
             y += ItemHeight + LogicalToDeviceUnits(2)
         Next
@@ -196,7 +196,7 @@ Public Class NavRail
         ' 96 - 3*46 = 414. The items sit at 414, 460 and 506, so the last ends at 550, above
         ' the panel at 568.
         Dim yb As Integer = Height - LogicalToDeviceUnits(52) - LogoPanelSpace - bottoms.Count * (ItemHeight + LogicalToDeviceUnits(2))
-        For Each item In bottoms
+        For Each item As NavItem In bottoms
             item.Bounds = New Rectangle(pad, yb, Width - pad * 2, ItemHeight)
             yb += ItemHeight + LogicalToDeviceUnits(2)
         Next
@@ -304,7 +304,7 @@ Public Class NavRail
         End If
 
         ' ----- Section items: glyph always; label when expanded. -----
-        For Each item In _items
+        For Each item As NavItem In _items
             ' An item is drawn dimmed when either the item or the whole rail is disabled.
             Dim en As Boolean = item.Enabled AndAlso Enabled
             ' A command is never "selected": it reads as a pressable action (hover only),

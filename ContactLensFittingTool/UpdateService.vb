@@ -128,7 +128,7 @@ Public NotInheritable Class UpdateService
 
     Public Shared Function FileSha256(file As String) As String
         Using stream As FileStream = System.IO.File.OpenRead(file)
-            Return Convert.ToHexString(SHA256.HashData(stream))
+            Return BitConverter.ToString(SHA256.Create().ComputeHash(stream)).Replace("-", "")
         End Using
     End Function
 
@@ -136,8 +136,8 @@ Public NotInheritable Class UpdateService
     ''' until this very process has closed, so that the installer does not need to replace the
     ''' files of the running program.</summary>
     Public Shared Sub StartInstall(msiFile As String)
-        Dim pid As Integer = Environment.ProcessId
-        Dim programFile As String = If(Environment.ProcessPath, Path.Combine(AppContext.BaseDirectory, "ContactLensFittingTool.exe"))
+        Dim pid As Integer = Process.GetCurrentProcess().Id
+        Dim programFile As String = If(Application.ExecutablePath, Path.Combine(AppContext.BaseDirectory, "ContactLensFittingTool.exe"))
         Dim logFile As String = Path.Combine(UpdateService.DownloadFolder, "install.log")
         Dim script_file As String = Path.Combine(UpdateService.DownloadFolder, "install-update.cmd")
 
@@ -169,7 +169,9 @@ Public NotInheritable Class UpdateService
         Dim json As String
         Using linked As Threading.CancellationTokenSource = Threading.CancellationTokenSource.CreateLinkedTokenSource(ct)
             linked.CancelAfter(TimeSpan.FromSeconds(20))
-            json = Await UpdateService.Http.GetStringAsync(fetch, linked.Token)
+            Using response As HttpResponseMessage = Await UpdateService.Http.GetAsync(fetch, linked.Token)
+                json = Await response.EnsureSuccessStatusCode().Content.ReadAsStringAsync()
+            End Using
         End Using
         Return UpdateService.ParseManifest(json, url)
     End Function
@@ -196,15 +198,15 @@ Public NotInheritable Class UpdateService
             response.EnsureSuccessStatusCode()
             Dim total As Long = If(response.Content.Headers.ContentLength, info.Size)
 
-            Using source As Stream = Await response.Content.ReadAsStreamAsync(ct),
+            Using source As Stream = Await response.Content.ReadAsStreamAsync(),
                   target As FileStream = File.Create(tempFile)
                 Dim buffer(81919) As Byte
                 Dim done As Long = 0
                 Dim last As Integer = -1
                 Do
-                    Dim count As Integer = Await source.ReadAsync(buffer.AsMemory(0, buffer.Length), ct)
+                    Dim count As Integer = Await source.ReadAsync(buffer, 0, buffer.Length, ct)
                     If count = 0 Then Exit Do
-                    Await target.WriteAsync(buffer.AsMemory(0, count), ct)
+                    Await target.WriteAsync(buffer, 0, count, ct)
                     done += count
                     If total <= 0 Then Continue Do
                     Dim percent As Integer = CInt(Math.Min(100, done * 100 \ total))

@@ -95,7 +95,7 @@ Public Class EulaForm
     Public Shared Function LoadEula() As String
         Using stream As System.IO.Stream = Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream("EULA.rtf")
             If stream Is Nothing Then Return Nothing
-            Using reader As New System.IO.StreamReader(stream, System.Text.Encoding.Latin1)
+            Using reader As New System.IO.StreamReader(stream, System.Text.Encoding.GetEncoding(28591))
                 Return reader.ReadToEnd()
             End Using
         End Using

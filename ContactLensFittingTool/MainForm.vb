@@ -108,7 +108,7 @@ Public Class MainForm
         cboLanguage.Font = Theme.BodyFont
         cboLanguage.Width = 130
         cboLanguage.Margin = New Padding(0, 4, 6, 0)
-        For Each language In Lang.Languages
+        For Each language As AppLanguage In Lang.Languages
             cboLanguage.Items.Add(Lang.LanguageName(language))
         Next
         ' IndexOf gives -1 when the saved language is not in the list, which leaves no selection.

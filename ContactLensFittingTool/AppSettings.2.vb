@@ -5,22 +5,9 @@ Imports System.Text.Json.Serialization
 ''' Settings files store enum members by name and match them ignoring case. Members can be
 ''' reordered, but a renamed member makes an older file fall back to the field's default.
 ''' </summary>
-Public Enum ColourScheme
-    Light
-    Dark
-    Normal
-End Enum
-
 Public Enum MeasurementSystem
     Metric
     Imperial
-End Enum
-
-''' <summary>Program language.</summary>
-Public Enum AppLanguage
-    English
-    Spanish
-    Malay
 End Enum
 
 Public Enum LensInfoPrecision
@@ -46,11 +33,7 @@ End Enum
 ''' stored value, and a new field starts at its default. Shared members and properties are never
 ''' written.
 ''' </summary>
-Public Class AppSettings
-    '--- Appearance ---
-    Public ColourScheme As ColourScheme = ColourScheme.Light
-    Public Language As AppLanguage = AppLanguage.English
-
+Partial Public Class AppSettings
     '--- Workspace ---
     Public ViewOnTop As Boolean = False
 
@@ -122,24 +105,5 @@ Public Class AppSettings
             Return Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "MinerexPrestige")
         End Get
     End Property
-
-    Public Shared ReadOnly Property SettingsFile As String
-        Get
-            Return Path.Combine(AppDataFolder, "settings.json")
-        End Get
-    End Property
-
-    ''' <summary>Read settings from disk, or return defaults on first run.</summary>
-    Public Shared Function Load() As AppSettings
-        ' Only a missing file gives defaults here.
-        If Not File.Exists(SettingsFile) Then Return New AppSettings()
-        ' An empty or malformed file throws here, and Main then sets it aside. A single bad value
-        ' is skipped inside Read instead.
-        Return SettingsJson.Read(Of AppSettings)(File.ReadAllText(SettingsFile))
-    End Function
-
-    Public Sub Save()
-        SettingsJson.WriteFileSafely(SettingsFile, SettingsJson.Write(Me))
-    End Sub
 
 End Class
