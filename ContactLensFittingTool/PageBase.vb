@@ -19,6 +19,9 @@ Public Class PageBase
 
     Public Sub New()
         Dock = DockStyle.Fill
+        ' A page is built before it is docked in the host, so it starts at a window's size: laid
+        ' out any smaller, the header and the bars at the bottom leave its scrolling areas no room.
+        Size = New Size(1000, 700)
         BackColor = Theme.Canvas
         Padding = New Padding(24, 14, 24, 12)
 

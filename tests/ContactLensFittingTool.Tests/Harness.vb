@@ -135,3 +135,28 @@ Friend Module Harness
     End Function
 
 End Module
+
+''' <summary>Keys as the user presses them on a control.</summary>
+Friend Module Keyboard
+
+    Sub Press(c As Control, key As Keys)
+        If TypeOf c Is StepValue Then
+            CallPrivate(c, "OnKeyDown", New KeyEventArgs(key))
+        Else
+            CallPrivate(c, "ProcessCmdKey", New Message(), key)
+        End If
+    End Sub
+
+    ''' <summary>Types the text into a box and presses Enter.</summary>
+    Sub TypeValue(box As StepValue, text As String)
+        For Each ch In text
+            CallPrivate(box, "OnKeyPress", New KeyPressEventArgs(ch))
+        Next
+        Press(box, Keys.Enter)
+    End Sub
+
+    Sub Wheel(box As StepValue, delta As Integer)
+        CallPrivate(box, "OnMouseWheel", New HandledMouseEventArgs(MouseButtons.None, 0, 0, 0, delta))
+    End Sub
+
+End Module
