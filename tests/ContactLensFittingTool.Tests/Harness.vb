@@ -11,7 +11,7 @@ Friend Module Harness
         If settingsText IsNot Nothing Then File.WriteAllText(AppSettings.SettingsFile, settingsText)
         If settingsText Is Nothing AndAlso File.Exists(AppSettings.SettingsFile) Then File.Delete(AppSettings.SettingsFile)
         Program.Settings = AppSettings.Load()
-        Program.Settings.UpdateCheckAtStart = settingsText IsNot Nothing AndAlso Program.Settings.UpdateCheckAtStart
+        Program.Settings.UpdateCheckAtStart = settingsText IsNot Nothing AndAlso settingsText.Contains("update_check_at_start=1")
         Program.ResumeState = Nothing
         Theme.SetScheme(Program.Settings.ColourScheme)
         Lang.SetLanguage(Program.Settings.Language)
@@ -84,24 +84,25 @@ Friend Module Harness
         listener.Prefixes.Add($"http://127.0.0.1:{port}/")
         listener.Start()
         url = $"http://127.0.0.1:{port}/update.json"
-        Threading.Tasks.Task.Run(
-            Sub()
-                While listener.IsListening
-                    Try
-                        Dim context = listener.GetContext()
-                        Dim file = Path.Combine(folder, Path.GetFileName(context.Request.Url.LocalPath))
-                        If IO.File.Exists(file) Then
-                            Dim bytes = IO.File.ReadAllBytes(file)
-                            context.Response.ContentLength64 = bytes.Length
-                            context.Response.OutputStream.Write(bytes, 0, bytes.Length)
-                        Else
-                            context.Response.StatusCode = 404
-                        End If
-                        context.Response.Close()
-                    Catch
-                    End Try
-                End While
-            End Sub)
+        ' Each request is answered from a callback, so no thread waits on the listener.
+        Dim answer As AsyncCallback = Nothing
+        answer = Sub(result)
+                     Try
+                         Dim context = listener.EndGetContext(result)
+                         listener.BeginGetContext(answer, Nothing)
+                         Dim file = Path.Combine(folder, Path.GetFileName(context.Request.Url.LocalPath))
+                         If IO.File.Exists(file) Then
+                             Dim bytes = IO.File.ReadAllBytes(file)
+                             context.Response.ContentLength64 = bytes.Length
+                             context.Response.OutputStream.Write(bytes, 0, bytes.Length)
+                         Else
+                             context.Response.StatusCode = 404
+                         End If
+                         context.Response.Close()
+                     Catch
+                     End Try
+                 End Sub
+        listener.BeginGetContext(answer, Nothing)
         Return New Stopper(listener)
     End Function
 
