@@ -18,7 +18,14 @@ Friend Module Harness
         For Each f In Application.OpenForms.Cast(Of Form)().ToList()
             f.Dispose()
         Next
+        ' An answer a test left waiting for a dialog that never came must not answer the next test's.
+        For Each pending In Waiting.ToList()
+            pending.Dispose()
+        Next
+        Waiting.Clear()
     End Sub
+
+    Private ReadOnly Waiting As New List(Of Timer)
 
     ''' <summary>Runs the message loop for a while, or until done is true.</summary>
     Sub Pump(milliseconds As Integer, Optional done As Func(Of Boolean) = Nothing)
@@ -28,6 +35,13 @@ Friend Module Harness
             Threading.Thread.Sleep(10)
         End While
     End Sub
+
+    ''' <summary>The task's result, with the message loop running meanwhile, as the program awaits
+    ''' it on the window's thread.</summary>
+    Function Finish(Of T)(task As Threading.Tasks.Task(Of T)) As T
+        Pump(20000, Function() task.IsCompleted)
+        Return task.GetAwaiter().GetResult()
+    End Function
 
     Function Find(Of T As Control)(root As Control) As List(Of T)
         Dim found As New List(Of T)
@@ -51,6 +65,7 @@ Friend Module Harness
     ''' it. A dialog still open after 30 s is closed so that no test hangs.</summary>
     Sub WhenOpen(Of T As Form)(answer As Action(Of T), Optional ready As Func(Of T, Boolean) = Nothing)
         Dim timer As New Timer With {.Interval = 50}
+        Waiting.Add(timer)
         Dim clock = Stopwatch.StartNew()
         AddHandler timer.Tick,
             Sub()

@@ -19,11 +19,12 @@ Public Class JobTests
     <Fact>
     Public Sub J01_StartShowsSplashThenMainWindowFromTheSettingsFile()
         Harness.Start("re_sph=-2.5" & vbLf & "remember_values=1" & vbLf)
+        Dim clock = Stopwatch.StartNew()
         SplashForm.ShowNow()
         Dim splash = Application.OpenForms.OfType(Of SplashForm)().Single()
         Using main As New MainForm()
             SplashForm.Finish(main)
-            Pump(1500)
+            Pump(CInt(1800 - clock.ElapsedMilliseconds))
             Assert.False(splash.IsDisposed)
             Pump(3000, Function() splash.IsDisposed)
             Assert.True(splash.IsDisposed)
@@ -262,7 +263,7 @@ Public Class JobTests
         If File.Exists(log) Then File.Delete(log)
         Dim url As String = Nothing
         Using server = Serve(Release("9.0.0"), url)
-            Dim info = UpdateService.ReadManifestAsync(url).Result
+            Dim info = Finish(UpdateService.ReadManifestAsync(url))
             Dim main = Shown()
             WhenOpen(Of MessageDialog)(Sub(d) Answer(d, "Yes"))
             WhenOpen(Of UpdateDialog)(Sub(d) Answer(d, "Install update"))
