@@ -318,6 +318,40 @@ Public Class JobTests
     End Sub
 
     <Fact>
+    Public Sub J16_BuildAndPublishBuildsChecksTheVersionAndWritesTheRelease()
+        Harness.Start()
+        ' A clone of the solution: the program, its stand-ins and the setup project.
+        Dim root = Path.GetFullPath(Path.Combine(Program.AppFolder, "..", "..", "..", "..", ".."))
+        Dim clone = NewFolder()
+        For Each file In {"ContactLensFittingTool.sln", "stubs/DpiScaling.vb", "ContactLensFittingSetup/ContactLensFittingSetup.wixproj"}.
+            Concat(Directory.GetFiles(Path.Combine(root, "ContactLensFittingTool"), "*", SearchOption.AllDirectories).
+                   Select(Function(f) f.Substring(root.Length + 1)).Where(Function(f) Not f.Contains("bin/") AndAlso Not f.Contains("obj/")))
+            Directory.CreateDirectory(Path.GetDirectoryName(Path.Combine(clone, file)))
+            IO.File.Copy(Path.Combine(root, file), Path.Combine(clone, file))
+        Next
+        Dim output = NewFolder()
+        Dim ready As String = Nothing
+        WhenOpen(Of PublishUpdateDialog)(
+            Sub(d)
+                CType(PrivateField(d, "txtSolution"), TextField).Text = clone
+                CType(PrivateField(d, "txtOutput"), TextField).Text = output
+                CType(PrivateField(d, "txtVersion"), TextField).Text = "1.0.1"
+                WhenOpen(Of MessageDialog)(Sub(m)
+                                               ready = Texts(m)
+                                               Answer(m, "OK")
+                                               d.Close()
+                                           End Sub)
+                Button(d, "Build and publish").PerformClick()
+            End Sub)
+        PublishUpdateDialog.ShowUnlocked(Nothing)
+        Assert.Contains("Version 1.0.1 is ready", ready)
+        Assert.Contains("<Version>1.0.1</Version>", File.ReadAllText(Path.Combine(clone, "ContactLensFittingTool", "ContactLensFittingTool.vbproj")))
+        Dim info = UpdateService.ParseManifest(File.ReadAllText(Path.Combine(output, "update.json")), "http://127.0.0.1:1/update.json")
+        Assert.Equal("1.0.1", info.VersionText)
+        Assert.Equal(UpdateService.FileSha256(Path.Combine(output, "ContactLensFittingTool-Setup-1.0.1.msi")), info.Sha256)
+    End Sub
+
+    <Fact>
     Public Sub J17_LinksAndTheLogFolderAreHandedToTheSystem()
         Harness.Start()
         Dim opened = Path.Combine(Log.Folder, "stubs.log")
