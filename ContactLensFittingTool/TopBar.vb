@@ -50,7 +50,6 @@ Public Class TopBar
 
     ''' <summary>Adds a status chip at the right, after the controls already added.</summary>
     Public Sub AddChip(chip As StatusChip)
-        chip.Margin = New Padding(6, 3, 0, 0)
         _right.Controls.Add(chip)
     End Sub
 
