@@ -447,7 +447,9 @@ Public Class MainForm
     Friend Sub CheckForUpdates(Optional ByVal info As UpdateInfo = Nothing,
                                Optional ByVal owner As System.Windows.Forms.IWin32Window = Nothing)
         Using dialog As New UpdateDialog(info)
-            dialog.ShowDialog(If(owner, Me))
+            ' OK means the installer has started. The main window closes only once the dialog has
+            ' really closed, so that Run in Program.Main returns and the program ends.
+            If dialog.ShowDialog(If(owner, Me)) = DialogResult.OK Then Close()
         End Using
     End Sub
 

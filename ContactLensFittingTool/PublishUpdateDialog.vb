@@ -64,7 +64,8 @@ Public Class PublishUpdateDialog
         ''' <summary>Title bar and heading can differ.</summary>
         Public Sub New(title As String, subtitle As String, prompt As String, problem As String)
             SetTitle(title, subtitle)
-            ClientSize = New Size(440, 230)
+            ' A problem line under the field needs room of its own.
+            ClientSize = New Size(440, If(problem = "", 230, 262))
             txt.Box.UseSystemPasswordChar = True
             txt.Width = 380
 

@@ -126,7 +126,7 @@ Public Class UpdateDialog
         End If
         ' Notes stay hidden when there is no info or the text is blank.
         lblNotes.Visible = has AndAlso txtNotes.Text.Trim <> ""
-        txtNotes.Visible = lblNotes.Visible
+        txtNotes.Visible = has AndAlso txtNotes.Text.Trim <> ""
         btnInstall.Visible = has
         btnSkip.Visible = has
         btnClose.Text = If(has, Lang.Tr("Later"), Lang.Tr("Close"))
@@ -156,6 +156,9 @@ Public Class UpdateDialog
     End Sub
 
     Private Sub OnShowDownloadProgress(p As Integer)
+        ' A report posted before the download ended may arrive after it: the status line then
+        ' keeps the final message.
+        If _cts Is Nothing Then Return
         ' ProgressBar.Value throws outside Minimum..Maximum (0..100 here), so the value is
         ' clamped. The label still shows the raw number.
         bar.Value = Math.Max(0, Math.Min(100, p))
@@ -221,12 +224,8 @@ Public Class UpdateDialog
             UpdateService.StartInstall(outputPath)
             ' Saved again after the installer has started, as the program is about to close.
             SaveSettings()
+            ' OK closes the dialog; MainForm.CheckForUpdates then closes the main window too.
             DialogResult = DialogResult.OK
-            ' Close the main window too.
-            Dim openMain = Application.OpenForms.OfType(Of MainForm)().FirstOrDefault()
-            ' BeginInvoke queues the close until after this handler and the dialog's own close
-            ' have finished.
-            If openMain IsNot Nothing Then openMain.BeginInvoke(CType(Sub() openMain.Close(), Action))
         Catch ex As OperationCanceledException
             lblStatus.Text = Lang.Tr("Download cancelled.")
         Catch ex As Exception

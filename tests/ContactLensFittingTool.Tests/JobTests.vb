@@ -244,13 +244,16 @@ Public Class JobTests
         Using server = Serve(Release("9.0.0"), url)
             Harness.Start("update_check_at_start=1" & vbLf & "update_url=" & url & vbLf)
             Dim opened = False
+            Dim notesShown = False
             WhenOpen(Of UpdateDialog)(Sub(d)
                                           opened = True
+                                          notesShown = CType(PrivateField(d, "txtNotes"), Control).Visible
                                           Answer(d, "Later")
                                       End Sub)
             Using main = Shown()
                 Pump(10000, Function() opened)
                 Assert.True(opened)
+                Assert.True(notesShown)
                 Assert.Contains("Update 9.0.0 available", Texts(Find(Of TopBar)(main).Single()))
             End Using
         End Using
@@ -264,12 +267,25 @@ Public Class JobTests
         Dim url As String = Nothing
         Using server = Serve(Release("9.0.0"), url)
             Dim info = Finish(UpdateService.ReadManifestAsync(url))
-            Dim main = Shown()
+            Dim main As New MainForm()
             WhenOpen(Of MessageDialog)(Sub(d) Answer(d, "Yes"))
             WhenOpen(Of UpdateDialog)(Sub(d) Answer(d, "Install update"))
-            main.CheckForUpdates(info)
-            Pump(5000, Function() main.IsDisposed AndAlso File.Exists(log))
-            Assert.True(main.IsDisposed)
+            AddHandler main.Shown, Sub() main.CheckForUpdates(info)
+            ' The main window's message loop, as Program.Main runs it. A loop still running after 20 s
+            ' is the program staying open: it is ended through a quit that no longer goes to main.
+            Dim stayed = False
+            Dim messageLoop As New ApplicationContext(main)
+            Using limit As New Timer With {.Interval = 20000}
+                AddHandler limit.Tick, Sub()
+                                           stayed = True
+                                           messageLoop.MainForm = Nothing
+                                           Application.ExitThread()
+                                       End Sub
+                limit.Start()
+                Application.Run(messageLoop)
+            End Using
+            Assert.False(stayed)
+            Pump(5000, Function() File.Exists(log))
             Dim installer = Path.Combine(UpdateService.DownloadFolder, "ContactLensFittingTool-Setup-9.0.0.msi")
             Assert.Equal(info.Sha256, UpdateService.FileSha256(installer))
             Assert.Contains("msiexec.exe /i """ & installer, File.ReadAllText(log))

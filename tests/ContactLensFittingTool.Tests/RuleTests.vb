@@ -199,9 +199,15 @@ Public Class RuleTests
         File.WriteAllText(Path.Combine(folder, "ContactLensFittingTool-Setup-9.0.1.msi"), "installer 9.0.X")
         Dim url As String = Nothing
         Using server = Serve(folder, url)
-            Dim info = UpdateService.ParseManifest(manifest, url)
-            Dim refused = Assert.Throws(Of InvalidDataException)(Function() Finish(UpdateService.DownloadAsync(info, Nothing, Nothing)))
-            Assert.Contains("checksum differs", refused.Message)
+            Using dialog As New UpdateDialog(UpdateService.ParseManifest(manifest, url))
+                dialog.Show()
+                Dim install = CType(CallPrivate(dialog, "InstallAsync"), Threading.Tasks.Task)
+                Pump(20000, Function() install.IsCompleted)
+                Pump(300)
+                Dim status = CType(PrivateField(dialog, "lblStatus"), Label).Text
+                Assert.Contains("The update could not be downloaded:", status)
+                Assert.Contains("checksum differs", status)
+            End Using
             Assert.False(File.Exists(Path.Combine(UpdateService.DownloadFolder, "ContactLensFittingTool-Setup-9.0.1.msi")))
         End Using
     End Sub
