@@ -125,8 +125,9 @@ Public Class UpdateDialog
             lblVersions.Text = Lang.Tr("This is version {0}.", UpdateService.CurrentVersionText)
         End If
         ' Notes stay hidden when there is no info or the text is blank.
-        lblNotes.Visible = has AndAlso txtNotes.Text.Trim <> ""
-        txtNotes.Visible = has AndAlso txtNotes.Text.Trim <> ""
+        Dim showNotes = has AndAlso txtNotes.Text.Trim <> ""
+        lblNotes.Visible = showNotes
+        txtNotes.Visible = showNotes
         btnInstall.Visible = has
         btnSkip.Visible = has
         btnClose.Text = If(has, Lang.Tr("Later"), Lang.Tr("Close"))
