@@ -152,7 +152,8 @@ Public NotInheritable Class UpdateService
         script.AppendLine(")")
         script.AppendLine($"start """" /wait msiexec.exe /i ""{msiFile}"" /passive /norestart /l*v ""{logFile}""")
         script.AppendLine($"if exist ""{programFile}"" start """" ""{programFile}""")
-        File.WriteAllText(script_file, script.ToString(), Encoding.Default)
+        ' cmd reads a script in the OEM code page, so paths with letters such as "ë" reach it intact.
+        File.WriteAllText(script_file, script.ToString(), Encoding.GetEncoding(Globalization.CultureInfo.CurrentCulture.TextInfo.OEMCodePage))
         Log.Info($"Installing update {msiFile} (script {script_file})")
 
         Process.Start(New ProcessStartInfo("cmd.exe", $"/c ""{script_file}""") With {

@@ -288,7 +288,9 @@ Public Class JobTests
             Pump(5000, Function() File.Exists(log))
             Dim installer = Path.Combine(UpdateService.DownloadFolder, "ContactLensFittingTool-Setup-9.0.0.msi")
             Assert.Equal(info.Sha256, UpdateService.FileSha256(installer))
-            Assert.Contains("msiexec.exe /i """ & installer, File.ReadAllText(log))
+            ' tests/run.sh gives the temp folder a name with "ë"; cmd reads the script in the OEM code page.
+            Dim oem = Text.Encoding.GetEncoding(Globalization.CultureInfo.CurrentCulture.TextInfo.OEMCodePage)
+            Assert.Contains("msiexec.exe /i """ & installer, File.ReadAllText(log, oem))
         End Using
     End Sub
 
