@@ -377,6 +377,7 @@ Public Class SettingsPage
 
     Private Sub SaveAndClose()
         Dim s As AppSettings = Program.Settings
+        Dim savedRemember = s.RememberValues, savedUpdates = s.UpdateCheckAtStart
         s.RememberValues = chkRemember.Checked
         s.UpdateCheckAtStart = chkUpdates.Checked
         ' The scheme and language are not assigned to Program.Settings here. They stay in the
@@ -385,9 +386,11 @@ Public Class SettingsPage
         SelectedLanguage = Lang.Languages(Math.Max(0, cboLanguage.SelectedIndex))
         Try
             ' The two flags above are already assigned before Save runs. If Save throws, they
-            ' remain in Program.Settings, the page stays open and Finished is not raised.
+            ' go back to their saved values, the page stays open and Finished is not raised.
             s.Save()
         Catch ex As Exception
+            s.RememberValues = savedRemember
+            s.UpdateCheckAtStart = savedUpdates
             MessageDialog.Show(Owner,
                                Lang.Tr("The settings could not be saved.") & Environment.NewLine &
                                Environment.NewLine & ex.Message,
