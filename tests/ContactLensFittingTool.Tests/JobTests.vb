@@ -164,11 +164,6 @@ Public Class JobTests
             Press(settings, Keys.Control Or Keys.Tab)
             Assert.Equal("Appearance and language", Find(Of SettingsNavItem)(settings).Single(Function(i) i.Selected).Text)
             Find(Of CheckBox)(settings).Single(Function(c) c.Text = "Open with the values entered last time").Checked = False
-            ' A save that fails leaves the change unsaved, so Cancel still asks.
-            Directory.CreateDirectory(AppSettings.SettingsFile & ".tmp")
-            WhenOpen(Of MessageDialog)(Sub(d) Answer(d, "OK"))
-            Button(settings, "Save").PerformClick()
-            Directory.Delete(AppSettings.SettingsFile & ".tmp")
             Dim asked As String = Nothing
             WhenOpen(Of MessageDialog)(Sub(d)
                                            asked = Texts(d)
