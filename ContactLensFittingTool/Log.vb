@@ -58,10 +58,14 @@ Public NotInheritable Class Log
                     ' again on each later write.
                     _cleaned = True
                     ' Delete files for days gone by so the folder never grows forever.
-                    For Each file In IO.Directory.GetFiles(Folder, "*.log")
-                        ' Age is judged by last write time, not by the date in the file name.
-                        If IO.File.GetLastWriteTime(file) < Date.Now.AddDays(-30) Then IO.File.Delete(file)
-                    Next
+                    Try
+                        For Each file In IO.Directory.GetFiles(Folder, "*.log")
+                            ' Age is judged by last write time, not by the date in the file name.
+                            If IO.File.GetLastWriteTime(file) < Date.Now.AddDays(-30) Then IO.File.Delete(file)
+                        Next
+                    Catch
+                        ' An old file that cannot be deleted must not cost this entry.
+                    End Try
                 End If
                 ' The file name is taken at write time, so a run past midnight starts a new
                 ' day's file.

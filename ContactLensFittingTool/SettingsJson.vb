@@ -110,7 +110,8 @@ Public NotInheritable Class SettingsJson
         ' Reading through Double also accepts 120.0 or 1.2e2. CInt rounds halves to even, so 2.5
         ' becomes 2. A value outside Integer range throws, and the field is skipped.
         If type Is GetType(Integer) Then Return CInt(Double.Parse(raw, Inv))
-        If type Is GetType(Long) Then Return CLng(Double.Parse(raw, Inv))
+        ' Long reads through Decimal, which keeps all of its digits where Double would round them.
+        If type Is GetType(Long) Then Return CLng(Decimal.Parse(raw, Globalization.NumberStyles.Float, Inv))
         ' Invariant culture keeps "." as the decimal separator whatever the Windows locale.
         If type Is GetType(Single) Then Return Single.Parse(raw, Inv)
         If type Is GetType(Double) Then Return Double.Parse(raw, Inv)

@@ -89,8 +89,9 @@ Public NotInheritable Class SplashForm
             s.TopMost = False
             s.Owner = main
         End If
-        ' 0 tells OnTick to start the fade on its next tick instead of waiting for the minimum.
-        If immediately Then s._fadeStart = 0
+        ' 0 tells OnTick to start the fade on its next tick instead of waiting for the minimum. A
+        ' fade already under way goes on.
+        If immediately AndAlso s._fadeStart < 0 Then s._fadeStart = 0
         s._timer.Start()
     End Sub
 
