@@ -28,16 +28,16 @@ Public NotInheritable Class AdminDialog
 
         ' By the time this button can be clicked, ShowProtected has already checked the password
         ' to open this window.
-        Dim btnPublish = Button("Publish update…", ChrW(&HE896), Sub() PublishUpdateDialog.ShowUnlocked(Me), ButtonKind.Primary)
+        Dim btnPublish = Button("Publish update…", Theme.IconExport, Sub() PublishUpdateDialog.ShowUnlocked(Me), ButtonKind.Primary)
         sections.Controls.Add(Section("Releases",
             Hint("Sets the new version, builds Contact Lens Fitting Tool and the installer, and writes the installer and update.json to upload to the update server. Only on the computer that builds the releases (with ContactLensFittingTool.sln)."),
             Row(btnPublish)))
 
         ' The administrator password for this computer - changed here, or wiped back to the built-in one.
-        Dim btnChange = Button("Change password…", ChrW(&HE72E), Sub() ChangePassword(), ButtonKind.Secondary)
+        Dim btnChange = Button("Change password…", Theme.IconLock, Sub() ChangePassword(), ButtonKind.Secondary)
         ' btnReset is a ReadOnly field, so it can only be assigned in the constructor. It must
         ' exist before ShowPasswordState runs at the end.
-        btnReset = Button("Use the built-in password", ChrW(&HE72C), Sub() ResetPassword(), ButtonKind.Secondary)
+        btnReset = Button("Use the built-in password", Theme.IconRefresh, Sub() ResetPassword(), ButtonKind.Secondary)
         ' A zero height in MaximumSize caps only the width, so the text wraps at the card width
         ' and the label grows downwards.
         lblPassword.MaximumSize = New Size(ContentWidth, 0)

@@ -17,7 +17,7 @@ Public Class CalculationsInfoPage
         Title = Lang.Tr("About the calculations")
         Subtitle = Lang.Tr("How the Contact Lens Fitting Tool works out the starting lenses")
 
-        Dim backButton = AddHeaderButton(Lang.Tr("Back to fitting"), ButtonKind.Primary, ChrW(&HE72B))
+        Dim backButton = AddHeaderButton(Lang.Tr("Back to fitting"), ButtonKind.Primary, Theme.IconBack)
         ' The page doesn't navigate on its own; whoever hosts it handles BackRequested.
         AddHandler backButton.Click, Sub() RaiseEvent BackRequested(Me, EventArgs.Empty)
 
@@ -39,7 +39,7 @@ Public Class CalculationsInfoPage
         ' both places.
         AddHandler logo.Click, Sub() Program.OpenUrl("https://www.vellano.example/")
 
-        Dim websiteButton = ModernButton.Create("www.vellano.example", ButtonKind.Secondary, ChrW(&HE8E5))
+        Dim websiteButton = ModernButton.Create("www.vellano.example", ButtonKind.Secondary, Theme.IconOpen)
         websiteButton.Margin = New Padding(0, 4, 0, 6)
         AddHandler websiteButton.Click, Sub() Program.OpenUrl("https://www.vellano.example/")
 

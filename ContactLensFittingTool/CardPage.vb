@@ -106,7 +106,7 @@ Public MustInherit Class CardPage
 
     ''' <summary>Makes the Reset button that sits by each card's heading.</summary>
     Protected Function ResetButton(action As System.Action, tipText As String) As ModernButton
-        Dim btn = ModernButton.Create(Lang.Tr("Reset"), ButtonKind.Ghost, ChrW(&HE72C))
+        Dim btn = ModernButton.Create(Lang.Tr("Reset"), ButtonKind.Ghost, Theme.IconRefresh)
         Tip.SetToolTip(btn, tipText)
         AddHandler btn.Click, Sub() action()
         Return btn

@@ -34,8 +34,8 @@ Public Class FittingPage
         Subtitle = Lang.Tr("Starting lens parameters from the spectacle prescription and keratometry")
         HelpTopic = "calculations"
 
-        Dim copyButton = AddHeaderButton(Lang.Tr("Copy results"), ButtonKind.Ghost, ChrW(&HE8C8))
-        Dim resetButton = AddHeaderButton(Lang.Tr("Reset all"), ButtonKind.Ghost, ChrW(&HE72C))
+        Dim copyButton = AddHeaderButton(Lang.Tr("Copy results"), ButtonKind.Ghost, Theme.IconCopy)
+        Dim resetButton = AddHeaderButton(Lang.Tr("Reset all"), ButtonKind.Ghost, Theme.IconRefresh)
         AddHandler copyButton.Click, Sub() CopyResults()
         AddHandler resetButton.Click, Sub() ResetAll()
 

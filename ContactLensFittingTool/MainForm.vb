@@ -59,12 +59,12 @@ Public Class MainForm
 
     Private Sub BuildNavigation()
         _nav.MarkTitle = "CL Fitting"
-        _nav.AddItem(NavFitting, Lang.Tr("Fitting"), ChrW(&HED5E), False, False)
-        _nav.AddItem(NavOver, Lang.Tr("Toric over-refraction"), ChrW(&HE72C), False, False)
-        _nav.AddItem(NavReset, Lang.Tr("New patient"), ChrW(&HE710), False, True)
-        _nav.AddItem(NavInfo, Lang.Tr("About the calculations"), ChrW(&HE897), False, False)
-        _nav.AddItem(NavSettings, Lang.Tr("Settings"), ChrW(&HE713), True, False)
-        _nav.AddItem(NavAbout, Lang.Tr("About"), ChrW(&HE946), True, True)
+        _nav.AddItem(NavFitting, Lang.Tr("Fitting"), Theme.IconRuler, False, False)
+        _nav.AddItem(NavOver, Lang.Tr("Toric over-refraction"), Theme.IconRefresh, False, False)
+        _nav.AddItem(NavReset, Lang.Tr("New patient"), Theme.IconAdd, False, True)
+        _nav.AddItem(NavInfo, Lang.Tr("About the calculations"), Theme.IconHelp, False, False)
+        _nav.AddItem(NavSettings, Lang.Tr("Settings"), Theme.IconSettings, True, False)
+        _nav.AddItem(NavAbout, Lang.Tr("About"), Theme.IconInfo, True, True)
         _nav.Logo = Program.LogoImage
         AddHandler _nav.ItemClicked, Sub(sender As Object, id As String) NavigateTo(id)
         AddHandler _nav.CollapsedChanged, Sub()

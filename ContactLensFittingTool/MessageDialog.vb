@@ -48,16 +48,16 @@ Public Class MessageDialog
         Dim glyphColor As Color = Theme.Primary
         Select Case messageIcon
             Case MessageBoxIcon.Error
-                glyph = ChrW(&HEA39)
+                glyph = IconErrorGlyph
                 glyphColor = Theme.Danger
             Case MessageBoxIcon.Warning
-                glyph = ChrW(&HE7BA)
+                glyph = IconWarningGlyph
                 glyphColor = Theme.Warning
             Case MessageBoxIcon.Question
-                glyph = ChrW(&HE9CE)
+                glyph = IconQuestionGlyph
                 glyphColor = Theme.Primary
             Case MessageBoxIcon.Information
-                glyph = ChrW(&HE946)
+                glyph = Theme.IconInfo
                 glyphColor = Theme.Primary
         End Select
         ' With no icon or no icon font, column 0 stays empty and its AutoSize width collapses.

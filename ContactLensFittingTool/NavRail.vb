@@ -353,7 +353,7 @@ Public Class NavRail
         ' ----- Bottom toggle: the Segoe Fluent forward/back arrow from the icon font,
         ' flipping with the state, painted in the rail's muted ink. -----
         If Theme.IconFont IsNot Nothing Then
-            TextRenderer.DrawText(g, If(_collapsed, ChrW(&HE72A), ChrW(&HE72B)), Theme.IconFont, ToggleRect, p.NavMuted,
+            TextRenderer.DrawText(g, If(_collapsed, Theme.IconForward, Theme.IconBack), Theme.IconFont, ToggleRect, p.NavMuted,
                 TextFormatFlags.HorizontalCenter Or TextFormatFlags.VerticalCenter)
         End If
     End Sub

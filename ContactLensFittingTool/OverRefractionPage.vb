@@ -43,8 +43,8 @@ Public Class OverRefractionPage
         Subtitle = Lang.Tr("The new soft toric lens from the lens being worn, the angle it sits at and the over-refraction")
         HelpTopic = "calculations"
 
-        Dim copyBtn = AddHeaderButton(Lang.Tr("Copy results"), ButtonKind.Ghost, ChrW(&HE8C8))
-        Dim resetBtn = AddHeaderButton(Lang.Tr("Reset all"), ButtonKind.Ghost, ChrW(&HE72C))
+        Dim copyBtn = AddHeaderButton(Lang.Tr("Copy results"), ButtonKind.Ghost, Theme.IconCopy)
+        Dim resetBtn = AddHeaderButton(Lang.Tr("Reset all"), ButtonKind.Ghost, Theme.IconRefresh)
         AddHandler copyBtn.Click, Sub() CopyResults()
         AddHandler resetBtn.Click, Sub() ResetAll()
 
@@ -148,7 +148,7 @@ Public Class OverRefractionPage
 
         Dim actions As New FlowLayoutPanel() With {.AutoSize = True, .WrapContents = False, .BackColor = Theme.Surface,
             .Margin = New Padding(0)}
-        Dim fit As ModernButton = ModernButton.Create(Lang.Tr("From fitting"), ButtonKind.Ghost, ChrW(&HE72A))
+        Dim fit As ModernButton = ModernButton.Create(Lang.Tr("From fitting"), ButtonKind.Ghost, Theme.IconForward)
         fit.Margin = New Padding(0, 0, 6, 0)
         Tip.SetToolTip(fit, Lang.Tr("The soft toric lens and lens rotation from the Fitting page"))
         AddHandler fit.Click, Sub() TakeFromFitting()

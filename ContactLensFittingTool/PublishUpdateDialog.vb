@@ -80,7 +80,7 @@ Public Class PublishUpdateDialog
             End If
             Body.Controls.Add(stack)
 
-            Dim btnOk = AddFooterButton("OK", ButtonKind.Primary, ChrW(&HE73E))
+            Dim btnOk = AddFooterButton("OK", ButtonKind.Primary, Theme.IconAccept)
             Dim btnCancel = AddFooterButton("Cancel", ButtonKind.Secondary, "")
             btnOk.DialogResult = DialogResult.OK
             btnCancel.DialogResult = DialogResult.Cancel
@@ -127,7 +127,7 @@ Public Class PublishUpdateDialog
         columns.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 50))
 
         Dim left = Column()
-        Dim urlBtn = ModernButton.Create("Read", ButtonKind.Secondary, ChrW(&HE72C))
+        Dim urlBtn = ModernButton.Create("Read", ButtonKind.Secondary, Theme.IconRefresh)
         AddHandler urlBtn.Click, Async Sub() Await ReadServerAsync()
         left.Controls.Add(FieldRow("Update address (update.json)", txtUrl, urlBtn))
         _tip.SetToolTip(txtUrl.Box,
@@ -151,7 +151,7 @@ Public Class PublishUpdateDialog
             .AutoSize = True, .WrapContents = False, .Margin = New Padding(0, 0, 0, 8)}
         txtVersion.Width = 140
         txtVersion.Margin = New Padding(0, 0, 8, 0)
-        Dim incButton = ModernButton.Create("Increase", ButtonKind.Secondary, ChrW(&HE710))
+        Dim incButton = ModernButton.Create("Increase", ButtonKind.Secondary, Theme.IconAdd)
         incButton.Margin = New Padding(0)
         AddHandler incButton.Click, Sub() IncreaseVersion()
         _tip.SetToolTip(incButton,
@@ -183,7 +183,7 @@ Public Class PublishUpdateDialog
         Body.Controls.Add(columns)
 
         ' --- footer ------------------------------------------------------------
-        btnBuild = AddFooterButton("Build and publish", ButtonKind.Primary, ChrW(&HE896))
+        btnBuild = AddFooterButton("Build and publish", ButtonKind.Primary, Theme.IconExport)
         btnClose = AddFooterButton("Close", ButtonKind.Secondary, "")
         btnExisting = AddFooterButton("Use an existing installer…", ButtonKind.Ghost, "")
         AddHandler btnBuild.Click, Async Sub() Await BuildAndPublishAsync()

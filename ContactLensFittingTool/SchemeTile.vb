@@ -181,11 +181,11 @@ Public NotInheritable Class SchemeTile
         ' Without an icon font, a selected tile falls back to the plain centred name.
         If _selected AndAlso Not Theme.IconFont Is Nothing Then
             ' The trailing space is measured with the glyph so there is a gap before the name.
-            Dim iconSize As Size = TextRenderer.MeasureText(g, ChrW(&HE73E) & " ", Theme.IconFont)
+            Dim iconSize As Size = TextRenderer.MeasureText(g, Theme.IconAccept & " ", Theme.IconFont)
             Dim nameSize As Size = TextRenderer.MeasureText(g, _name, Font)
             ' Centres the icon and name together as one block.
             Dim startX As Integer = (Width - iconSize.Width - nameSize.Width) \ 2
-            TextRenderer.DrawText(g, ChrW(&HE73E), Theme.IconFont,
+            TextRenderer.DrawText(g, Theme.IconAccept, Theme.IconFont,
                 New Rectangle(startX, label.Y, iconSize.Width, footerHeight), Theme.Primary,
                 TextFormatFlags.VerticalCenter Or TextFormatFlags.NoPadding)
             ' Four spare pixels leave room for the default padding this call keeps.

@@ -83,7 +83,7 @@ Public Class SettingsPage
                                                    .AutoSizeMode = AutoSizeMode.GrowAndShrink,
                                                    .Padding = New Padding(0, 15, 20, 0),
                                                    .BackColor = Theme.SurfaceAlt}
-        Dim save As ModernButton = ModernButton.Create(Lang.Tr("Save"), ButtonKind.Primary, ChrW(&HE73E))
+        Dim save As ModernButton = ModernButton.Create(Lang.Tr("Save"), ButtonKind.Primary, Theme.IconAccept)
         Dim cancel As ModernButton = ModernButton.Create(Lang.Tr("Cancel"), ButtonKind.Secondary, "")
         ' RightToLeft flow puts the first-added Save at the far right with Cancel to its left.
         ' Both get an 8 pixel left margin.
@@ -107,11 +107,11 @@ Public Class SettingsPage
 
         ' --- Program preferences first; Help and Admin after them ---
         AddGroup(Lang.Tr("Program"))
-        AddPage("general", Lang.Tr("General"), ChrW(&HE713), BuildGeneral())
-        AddPage("appearance", Lang.Tr("Appearance and language"), ChrW(&HE790), BuildAppearance())
+        AddPage("general", Lang.Tr("General"), Theme.IconSettings, BuildGeneral())
+        AddPage("appearance", Lang.Tr("Appearance and language"), Theme.IconColour, BuildAppearance())
         AddGroup(Lang.Tr("Help"))
-        AddPage("about", Lang.Tr("About"), ChrW(&HE946), BuildAbout())
-        AddPage("admin", Lang.Tr("Admin"), ChrW(&HE72E), BuildAdmin())
+        AddPage("about", Lang.Tr("About"), Theme.IconInfo, BuildAbout())
+        AddPage("admin", Lang.Tr("Admin"), Theme.IconLock, BuildAdmin())
 
         ' --- The border panel gives the page a thin frame like the other screens ---
         Dim frame As New Panel With {.Dock = DockStyle.Fill,
@@ -262,7 +262,7 @@ Public Class SettingsPage
 
         SetupCheck(chkUpdates, Lang.Tr("Check for updates when the program starts"),
                    Program.Settings.UpdateCheckAtStart)
-        Dim checkNow As ModernButton = ActionButton(Lang.Tr("Check for updates now"), ChrW(&HE72C),
+        Dim checkNow As ModernButton = ActionButton(Lang.Tr("Check for updates now"), Theme.IconRefresh,
                                                     Sub()
                                                         _main.CheckForUpdates(Nothing, Owner)
                                                         ' --- Reflect a newly disabled automatic check ---
@@ -319,15 +319,15 @@ Public Class SettingsPage
     Private Function BuildAbout() As Control
         Dim titleLabel As Label = Theme.MakeLabel("Minerex Contact Lens Fitting Tool", False)
         titleLabel.Font = Theme.SectionFont
-        Dim about As ModernButton = ActionButton(Lang.Tr("About {0}", "Minerex Contact Lens Fitting Tool"), ChrW(&HE946),
+        Dim about As ModernButton = ActionButton(Lang.Tr("About {0}", "Minerex Contact Lens Fitting Tool"), Theme.IconInfo,
                                                  Sub()
                                                      Using f As New AboutForm
                                                          f.ShowDialog(Owner)
                                                      End Using
                                                  End Sub)
-        Dim calculationsButton As ModernButton = ActionButton(Lang.Tr("About the calculations"), ChrW(&HE897),
+        Dim calculationsButton As ModernButton = ActionButton(Lang.Tr("About the calculations"), Theme.IconHelp,
                                                               Sub() _main.ShowCalculationsInfo())
-        Dim eula As ModernButton = ActionButton(Lang.Tr("Licence agreement"), ChrW(&HE70B),
+        Dim eula As ModernButton = ActionButton(Lang.Tr("Licence agreement"), Theme.IconNotes,
                                                 Sub()
                                                     Using f As New EulaForm
                                                         f.ShowDialog(Owner)
@@ -338,9 +338,9 @@ Public Class SettingsPage
                                        Hint(Lang.Tr("Version {0}", UpdateService.CurrentVersionText)),
                                        Row(about, calculationsButton, eula))
 
-        Dim website As ModernButton = ActionButton("www.minerex.example", ChrW(&HE8E5),
+        Dim website As ModernButton = ActionButton("www.minerex.example", Theme.IconOpen,
                                                    Sub() Program.OpenUrl("https://www.minerex.example"))
-        Dim logs As ModernButton = ActionButton(Lang.Tr("Open log folder"), ChrW(&HE8B7),
+        Dim logs As ModernButton = ActionButton(Lang.Tr("Open log folder"), Theme.IconFolder,
                                                 Sub()
                                                     ' The folder is created first so opening it works
                                                     ' before any log has been written. CreateDirectory
@@ -355,7 +355,7 @@ Public Class SettingsPage
     End Function
 
     Private Function BuildAdmin() As Control
-        Dim open As ModernButton = ActionButton(Lang.Tr("Open admin..."), ChrW(&HE72E),
+        Dim open As ModernButton = ActionButton(Lang.Tr("Open admin..."), Theme.IconLock,
                                                 Sub() AdminDialog.ShowProtected(Owner),
                                                 ButtonKind.Primary)
         Return Stack(MakeCard(Lang.Tr("Admin"),

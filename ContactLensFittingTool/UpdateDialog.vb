@@ -77,7 +77,7 @@ Public Class UpdateDialog
 
         Body.Controls.Add(layout)
 
-        btnInstall = AddFooterButton(Lang.Tr("Install update"), ButtonKind.Primary, ChrW(&HE896))
+        btnInstall = AddFooterButton(Lang.Tr("Install update"), ButtonKind.Primary, Theme.IconExport)
         btnClose = AddFooterButton(Lang.Tr("Later"), ButtonKind.Secondary, "")
         btnSkip = AddFooterButton(Lang.Tr("Skip this version"), ButtonKind.Ghost, "")
 
