@@ -6,7 +6,7 @@ Public Class AboutForm
     Inherits DialogBase
 
     Public Sub New()
-        Me.SetTitle("Minerex Contact Lens Fitting Tool", Lang.Tr("Version {0}", UpdateService.CurrentVersionText))
+        Me.SetTitle(Program.ProductTitle, Lang.Tr("Version {0}", UpdateService.CurrentVersionText))
         Me.ClientSize = New Size(580, 560)
 
         Dim rows As New TableLayoutPanel With {
@@ -50,7 +50,7 @@ Public Class EulaForm
     Inherits DialogBase
 
     Public Sub New()
-        Me.SetTitle(Lang.Tr("Licence agreement"), "Minerex Contact Lens Fitting Tool")
+        Me.SetTitle(Lang.Tr("Licence agreement"), Program.ProductTitle)
         Me.FormBorderStyle = FormBorderStyle.Sizable
         Me.MinimumSize = New Size(520, 420)
         Me.ClientSize = New Size(760, 680)

@@ -450,7 +450,7 @@ Public Class FittingPage
             Clipboard.SetText(ResultsText())
         Catch ex As Exception
             MessageDialog.Show(FindForm(), Lang.Tr("The results could not be copied:") & Environment.NewLine &
-                ex.Message, "Minerex Contact Lens Fitting Tool", MessageBoxButtons.OK, MessageBoxIcon.Warning,
+                ex.Message, Program.ProductTitle, MessageBoxButtons.OK, MessageBoxIcon.Warning,
                 MessageBoxDefaultButton.Button1)
         End Try
     End Sub

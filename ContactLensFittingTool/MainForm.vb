@@ -25,7 +25,7 @@ Public Class MainForm
         AutoScaleDimensions = New SizeF(96, 96)
         AutoScaleMode = System.Windows.Forms.AutoScaleMode.Dpi
 
-        Text = "Minerex Contact Lens Fitting Tool"
+        Text = Program.ProductTitle
         Icon = Program.AppIcon
         Font = Theme.BodyFont
         BackColor = Theme.Canvas
@@ -187,9 +187,9 @@ Public Class MainForm
         MenuItem(settings, Lang.Tr("Admin"), Sub() ShowSettings("admin"))
 
         Dim help As ToolStripMenuItem = TopMenu(Lang.Tr("About"))
-        MenuItem(help, Lang.Tr("About {0}", "Minerex Contact Lens Fitting Tool"), Sub() ShowAbout())
+        MenuItem(help, Lang.Tr("About {0}", Program.ProductTitle), Sub() ShowAbout())
         MenuItem(help, Lang.Tr("About the calculations"), Sub() ShowCalculationsInfo())
-        MenuItem(help, Lang.Tr("Association of Contact Lens Manufacturers"), Sub() Program.OpenUrl("https://www.aclm.org.uk/"))
+        MenuItem(help, Lang.Tr("Association of Contact Lens Manufacturers"), Sub() Program.OpenUrl(Program.AclmUrl))
         MenuItem(help, Lang.Tr("Licence agreement"), Sub()
                                                          Using licence As New EulaForm
                                                              licence.ShowDialog(Me)
@@ -197,7 +197,7 @@ Public Class MainForm
                                                      End Sub)
         help.DropDownItems.Add(New ToolStripSeparator)
         MenuItem(help, Lang.Tr("Check for updates"), Sub() CheckForUpdates())
-        MenuItem(help, "www.minerex-software-solutions.com", Sub() Program.OpenUrl("https://www.minerex-software-solutions.com"))
+        MenuItem(help, "www.minerex-software-solutions.com", Sub() Program.OpenUrl(Program.Website))
 
         Theme.StyleMenu(_menu)
         _menu.BackColor = Theme.Surface

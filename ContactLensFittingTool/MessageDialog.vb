@@ -31,7 +31,7 @@ Public Class MessageDialog
     Private Sub New(messageText As String, caption As String, buttons As MessageBoxButtons, messageIcon As MessageBoxIcon,
                     defaultButton As MessageBoxDefaultButton)
         _message = If(messageText, "")
-        Me.Text = If(String.IsNullOrEmpty(caption), "Minerex Contact Lens Fitting Tool", caption)
+        Me.Text = If(String.IsNullOrEmpty(caption), Program.ProductTitle, caption)
 
         Header.Visible = False
         Body.Padding = New Padding(24, 24, 28, 16)

@@ -362,7 +362,7 @@ Public Class OverRefractionPage
             Clipboard.SetText(ResultsText())
         Catch ex As Exception
             MessageDialog.Show(FindForm(), Lang.Tr("The results could not be copied:") & Environment.NewLine & ex.Message,
-                "Minerex Contact Lens Fitting Tool", MessageBoxButtons.OK, MessageBoxIcon.Warning, MessageBoxDefaultButton.Button1)
+                Program.ProductTitle, MessageBoxButtons.OK, MessageBoxIcon.Warning, MessageBoxDefaultButton.Button1)
         End Try
     End Sub
 

@@ -459,7 +459,7 @@ Public Class PublishUpdateDialog
         Dim size As Long = New FileInfo(dest).Length
         Dim sha256 = UpdateService.FileSha256(dest)
         Dim manifest = JsonSerializer.Serialize(New Dictionary(Of String, Object) From {
-            {"product", "Minerex Contact Lens Fitting Tool"},
+            {"product", Program.ProductTitle},
             {"version", versionText},
             {"released", DateTime.Today.ToString("yyyy-MM-dd", CultureInfo.InvariantCulture)},
             {"file", fileName},
@@ -469,7 +469,7 @@ Public Class PublishUpdateDialog
             New JsonSerializerOptions With {
                 .WriteIndented = True, .Encoder = JavaScriptEncoder.UnsafeRelaxedJsonEscaping})
 
-        Dim manifestPath = Path.Combine(outDir, "update.json")
+        Dim manifestPath = Path.Combine(outDir, UpdateService.ManifestFileName)
         ' Written without a BOM, so the file starts directly with "{".
         File.WriteAllText(manifestPath, manifest, New UTF8Encoding(False))
 

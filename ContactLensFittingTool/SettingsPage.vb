@@ -317,9 +317,9 @@ Public Class SettingsPage
     End Sub
 
     Private Function BuildAbout() As Control
-        Dim titleLabel As Label = Theme.MakeLabel("Minerex Contact Lens Fitting Tool", False)
+        Dim titleLabel As Label = Theme.MakeLabel(Program.ProductTitle, False)
         titleLabel.Font = Theme.SectionFont
-        Dim about As ModernButton = ActionButton(Lang.Tr("About {0}", "Minerex Contact Lens Fitting Tool"), Theme.IconInfo,
+        Dim about As ModernButton = ActionButton(Lang.Tr("About {0}", Program.ProductTitle), Theme.IconInfo,
                                                  Sub()
                                                      Using f As New AboutForm
                                                          f.ShowDialog(Owner)

@@ -30,7 +30,7 @@ Public NotInheritable Class SplashForm
         FormBorderStyle = FormBorderStyle.None
         StartPosition = FormStartPosition.Manual
         ShowInTaskbar = True
-        Text = "Minerex Contact Lens Fitting Tool"
+        Text = Program.ProductTitle
         TopMost = True
         BackColor = Color.White
         AutoScaleMode = AutoScaleMode.None

@@ -27,7 +27,7 @@ Public Class UpdateDialog
 
     Public Sub New(Optional info As UpdateInfo = Nothing)
         _info = info
-        SetTitle(Lang.Tr("Software update"), "Minerex Contact Lens Fitting Tool")
+        SetTitle(Lang.Tr("Software update"), Program.ProductTitle)
         ClientSize = New Size(640, 470)
         CType(Body, ScrollableControl).AutoScroll = False
 
@@ -214,7 +214,7 @@ Public Class UpdateDialog
 
             If MessageDialog.Show(Me,
                     Lang.Tr("Version {0} has been downloaded. {1} will close, install the update and start again. Install now?",
-                            _info.VersionText, "Minerex Contact Lens Fitting Tool"),
+                            _info.VersionText, Program.ProductTitle),
                     Lang.Tr("Software update"), MessageBoxButtons.YesNo, MessageBoxIcon.Question,
                     MessageBoxDefaultButton.Button1) <> DialogResult.Yes Then
                 ' Declining keeps the dialog open with the status message.
