@@ -129,11 +129,11 @@ Public NotInheritable Class AdminDialog
         Do
             ' The minimum is 6 characters, counted by Length; for example, a 5-character password
             ' is refused and asked for again.
-            newPassword = AskNew(String.Format("New password (at least {0} characters)", 6), problem)
+            newPassword = AskNew(String.Format("New password (at least {0} characters)", AdminSettings.MinimumLength), problem)
             ' Cancelling either prompt returns before anything is stored.
             If newPassword Is Nothing Then Return
-            If newPassword.Length < 6 Then
-                problem = String.Format("The password must have at least {0} characters.", 6)
+            If newPassword.Length < AdminSettings.MinimumLength Then
+                problem = String.Format("The password must have at least {0} characters.", AdminSettings.MinimumLength)
                 Continue Do
             End If
             ' The confirmation opens with no problem shown. If it doesn't match, the loop starts

@@ -41,15 +41,15 @@ Public Class FittingPage
 
         For i = 0 To 1
             ' Sphere spans ±30 D and cylinder is minus-only from −10 to 0 D, both in 0.25 D steps.
-            _sph(i) = PowerBox(-30, 30, 0.25D, Function(v) Fitting.Power(v))
-            _cyl(i) = PowerBox(-10, 0, 0.25D, Function(v) Fitting.Cylinder(v))
+            _sph(i) = PowerBox(Fitting.SphereMin, Fitting.SphereMax, Fitting.SphereStep, Function(v) Fitting.Power(v))
+            _cyl(i) = PowerBox(Fitting.CylinderMin, Fitting.CylinderMax, Fitting.CylinderStep, Function(v) Fitting.Cylinder(v))
             ' The axis is kept within 1–180 degrees, so 180 stands for the horizontal axis and 0
             ' is never stored. Arrows step by 5 and typed entries by 1.
-            _axis(i) = New StepValue With {.Minimum = 1, .Maximum = 180, .Increment = 5,
+            _axis(i) = New StepValue With {.Minimum = 1, .Maximum = 180, .Increment = Fitting.AxisStep,
                 .TypedIncrement = 1, .Wrap = True, .Formatter = Function(v) Fitting.Axis(v)}
             ' Corneal radii are limited to 5–11 mm in 0.05 mm steps.
-            _k1(i) = PowerBox(5, 11, 0.05D, Function(v) Fitting.Mm(v))
-            _k2(i) = PowerBox(5, 11, 0.05D, Function(v) Fitting.Mm(v))
+            _k1(i) = PowerBox(Fitting.KMin, Fitting.KMax, Fitting.KStep, Function(v) Fitting.Mm(v))
+            _k2(i) = PowerBox(Fitting.KMin, Fitting.KMax, Fitting.KStep, Function(v) Fitting.Mm(v))
             _msSpec(i) = New ValueTile : _msOc(i) = New ValueTile
             _f1(i) = New ValueTile : _f2(i) = New ValueTile : _astig(i) = New ValueTile
             _rgpBozr(i) = New ValueTile : _rgpTd(i) = New ValueTile : _rgpRx(i) = New ValueTile
@@ -57,14 +57,14 @@ Public Class FittingPage
             _torBozr(i) = New ValueTile : _torTd(i) = New ValueTile : _torSph(i) = New ValueTile
             _torCyl(i) = New ValueTile : _torAxis(i) = New ValueTile
             ' Rotation is limited to ±45 degrees; the tooltip gives the meaning of the direction.
-            _rotation(i) = New StepValue With {.Minimum = -45, .Maximum = 45, .Increment = 5,
+            _rotation(i) = New StepValue With {.Minimum = -Fitting.RotationMax, .Maximum = Fitting.RotationMax, .Increment = Fitting.RotationStep,
                 .TypedIncrement = 1, .Formatter = Function(v) Fitting.Rotation(v)}
             _lensView(i) = New LensOrientationView
         Next
 
         ' Vertex distance is a whole number of millimetres, 2–30, and is shown without decimals in
         ' every culture.
-        _vd = New StepValue With {.Minimum = 2, .Maximum = 30, .Increment = 1,
+        _vd = New StepValue With {.Minimum = Fitting.VertexMin, .Maximum = Fitting.VertexMax, .Increment = 1,
             .Formatter = Function(v) v.ToString("0", Globalization.CultureInfo.InvariantCulture)}
         _vd.Width = 80
 
@@ -238,7 +238,7 @@ Public Class FittingPage
             _rotation(i).SetQuietly(e.Rotation)
         Next
         ' The 12 mm default matches the value set by ResetPrescription.
-        _vd.SetQuietly(If(restore, s.VertexDistance, 12D))
+        _vd.SetQuietly(If(restore, s.VertexDistance, Fitting.VertexDefault))
         _loading = False
         Recalculate()
     End Sub
@@ -250,7 +250,7 @@ Public Class FittingPage
             _cyl(i).SetQuietly(0)
             _axis(i).SetQuietly(180)
         Next
-        _vd.SetQuietly(12)
+        _vd.SetQuietly(Fitting.VertexDefault)
         _loading = False
         Recalculate()
         ' Focus is set after recalculating so that the caret lands on the right-eye sphere.
@@ -260,8 +260,8 @@ Public Class FittingPage
     Private Sub ResetKeratometry()
         _loading = True
         For i = 0 To 1
-            _k1(i).SetQuietly(7.5D)
-            _k2(i).SetQuietly(7.5D)
+            _k1(i).SetQuietly(Fitting.KDefault)
+            _k2(i).SetQuietly(Fitting.KDefault)
         Next
         _loading = False
         Recalculate()

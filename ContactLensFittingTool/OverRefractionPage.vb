@@ -49,19 +49,19 @@ Public Class OverRefractionPage
         AddHandler resetBtn.Click, Sub() ResetAll()
 
         For e As Integer = 0 To 1
-            _lSph(e) = Box(-30, 30, 0.25D, Function(v) Fitting.Power(v))
+            _lSph(e) = Box(Fitting.SphereMin, Fitting.SphereMax, Fitting.SphereStep, Function(v) Fitting.Power(v))
             ' Cylinders are minus-form only. The upper bound of 0 rules out plus cylinder, here
             ' and for the over-refraction.
-            _lCyl(e) = Box(-10, 0, 0.25D, Function(v) Fitting.Cylinder(v))
+            _lCyl(e) = Box(Fitting.CylinderMin, Fitting.CylinderMax, Fitting.CylinderStep, Function(v) Fitting.Cylinder(v))
             _lAxis(e) = AxisBox()
             ' Arrows move 5 degrees and typing allows single degrees. The ±45 limit bounds the
             ' axis compensation applied to the new lens.
             _rotation(e) = New StepValue() With {
-                .Minimum = -45, .Maximum = 45, .Increment = 5, .TypedIncrement = 1, .Formatter = Function(v) Fitting.Rotation(CInt(v))}
+                .Minimum = -Fitting.RotationMax, .Maximum = Fitting.RotationMax, .Increment = Fitting.RotationStep, .TypedIncrement = 1, .Formatter = Function(v) Fitting.Rotation(CInt(v))}
             _lensView(e) = New LensOrientationView()
 
-            _oSph(e) = Box(-10, 10, 0.25D, Function(v) Fitting.Power(v))
-            _oCyl(e) = Box(-6, 0, 0.25D, Function(v) Fitting.Cylinder(v))
+            _oSph(e) = Box(-10, 10, Fitting.SphereStep, Function(v) Fitting.Power(v))
+            _oCyl(e) = Box(-6, Fitting.CylinderMax, Fitting.CylinderStep, Function(v) Fitting.Cylinder(v))
             _oAxis(e) = AxisBox()
 
             _nSph(e) = New ValueTile()
@@ -72,7 +72,7 @@ Public Class OverRefractionPage
             _needed(e) = DetailTile()
         Next
 
-        _vd = New StepValue() With {.Minimum = 2, .Maximum = 30, .Increment = 1,
+        _vd = New StepValue() With {.Minimum = Fitting.VertexMin, .Maximum = Fitting.VertexMax, .Increment = 1,
             .Formatter = Function(v) v.ToString("0", CultureInfo.InvariantCulture), .Width = 80, .Height = 38}
 
         _order.AddRange({_lSph(0), _lCyl(0), _lAxis(0), _lSph(1), _lCyl(1), _lAxis(1),
@@ -116,7 +116,7 @@ Public Class OverRefractionPage
     Private Shared Function AxisBox() As StepValue
         ' Axis runs 1 to 180 with wrap, so there is no axis 0. Resets and defaults therefore use
         ' 180 for the horizontal meridian.
-        Return New StepValue() With {.Minimum = 1, .Maximum = 180, .Increment = 5, .TypedIncrement = 1,
+        Return New StepValue() With {.Minimum = 1, .Maximum = 180, .Increment = Fitting.AxisStep, .TypedIncrement = 1,
             .Wrap = True, .Formatter = Function(v) Fitting.Axis(CInt(v))}
     End Function
 
@@ -218,7 +218,7 @@ Public Class OverRefractionPage
             _oCyl(e).SetQuietly(over.Cylinder)
             _oAxis(e).SetQuietly(over.Axis)
         Next
-        _vd.SetQuietly(If([resume], s.OrVertexDistance, 12D))
+        _vd.SetQuietly(If([resume], s.OrVertexDistance, Fitting.VertexDefault))
         _loading = False
         ' This call also fills _results, which ResultsText reads, so both eyes have a result
         ' before anything can be copied.
@@ -245,7 +245,7 @@ Public Class OverRefractionPage
             _oCyl(e).SetQuietly(0)
             _oAxis(e).SetQuietly(180)
         Next
-        _vd.SetQuietly(12)
+        _vd.SetQuietly(Fitting.VertexDefault)
         _loading = False
         Recalculate()
         _oSph(0).Focus()
