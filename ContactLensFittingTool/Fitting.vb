@@ -156,23 +156,23 @@ Public NotInheritable Class Fitting
         ' Abs makes the result independent of which reading is K1. It uses the rounded powers.
         r.CornealAstigmatism = R2(Math.Abs(r.F2 - r.F1))
 
-        ' steep holds the larger radius and flat the smaller, whatever order K1 and K2 were
-        ' entered in.
-        Dim steep As Double = Math.Max(k1, k2)
-        Dim flat As Double = Math.Min(k1, k2)
+        ' flatK holds the larger radius, the flatter meridian, and steepK the smaller, whatever
+        ' order K1 and K2 were entered in.
+        Dim flatK As Double = Math.Max(k1, k2)
+        Dim steepK As Double = Math.Min(k1, k2)
 
         '-- Rigid BOZR, estimated from the corneal curvature --
         Dim rgpPowerCorrect As Double
         ' The bounds are inclusive and are compared against the 2-decimal astigmatism. Each band
         ' lowers the radius by 0.10 mm and takes a further 0.50 D off the rigid power.
         If r.CornealAstigmatism <= 1.55 Then
-            r.RgpBozr = steep
+            r.RgpBozr = flatK
             rgpPowerCorrect = 0.0
         ElseIf r.CornealAstigmatism <= 3.05 Then
-            r.RgpBozr = steep - 0.1
+            r.RgpBozr = flatK - 0.1
             rgpPowerCorrect = 0.5
         Else
-            r.RgpBozr = steep - 0.2
+            r.RgpBozr = flatK - 0.2
             rgpPowerCorrect = 1.0
         End If
         ' Rounding removes binary residue such as 7.8 - 0.1 = 7.6999…
@@ -182,7 +182,7 @@ Public NotInheritable Class Fitting
         r.RgpPower = RoundToQuarter(r.MeanSphereOcular - rgpPowerCorrect)
 
         '-- Soft --
-        Dim meanK As Double = (steep + flat) / 2.0
+        Dim meanK As Double = (flatK + steepK) / 2.0
         ' meanK is not rounded. For example, 7.80 and 7.50 give 7.65, which selects 8.5.
         If meanK < 7.5 Then
             r.SoftBozr = 8.2
@@ -193,9 +193,9 @@ Public NotInheritable Class Fitting
         Else
             r.SoftBozr = 9.1
         End If
-        ' The flat radius is moved 3/4 of the way to the steep one, then scaled. For example, 7.5
+        ' The steep radius is moved 3/4 of the way to the flat one, then scaled. For example, 7.5
         ' and 7.8 give 14.36, which rounds to 14.5.
-        r.SoftDiameter = RoundToHalf((flat + 0.75 * (steep - flat)) * 1.6 + 2.0)
+        r.SoftDiameter = RoundToHalf((steepK + 0.75 * (flatK - steepK)) * 1.6 + 2.0)
         r.SoftPower = RoundToQuarter(r.MeanSphereOcular)
 
         '-- Toric lens --

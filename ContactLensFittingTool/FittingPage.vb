@@ -78,11 +78,11 @@ Public Class FittingPage
         Tips()
 
         ' Five cards: prescription beside keratometry, RGP beside soft spherical, then the toric soft below.
-        Dim over As New Panel With {.Dock = DockStyle.Fill, .AutoScroll = True, .BackColor = Theme.Canvas,
+        Dim scroller As New Panel With {.Dock = DockStyle.Fill, .AutoScroll = True, .BackColor = Theme.Canvas,
             .Padding = New Padding(0, 0, 4, 12)}
         ' A minimum width of 980 makes the two-column rows scroll sideways instead of shrinking
         ' below it.
-        over.AutoScrollMinSize = New Size(980, 0)
+        scroller.AutoScrollMinSize = New Size(980, 0)
 
         Dim prescKera = Row(2, 50.0F, 50.0F)
         prescKera.Controls.Add(BuildPrescription(), 0, 0)
@@ -102,11 +102,11 @@ Public Class FittingPage
         legal.Padding = New Padding(4, 2, 4, 6)
 
         ' Docked Top stacks in reverse order, so the last child added is the first one shown.
-        over.Controls.Add(legal)
-        over.Controls.Add(toric)
-        over.Controls.Add(rgpSoft)
-        over.Controls.Add(prescKera)
-        Content.Controls.Add(over)
+        scroller.Controls.Add(legal)
+        scroller.Controls.Add(toric)
+        scroller.Controls.Add(rgpSoft)
+        scroller.Controls.Add(prescKera)
+        Content.Controls.Add(scroller)
 
         LoadValues()
     End Sub
@@ -283,8 +283,8 @@ Public Class FittingPage
         If _loading Then Return
         ' Positive mean sphere takes the first colour and negative the second; zero gets
         ' Color.Empty. The ocular tile reuses the spectacle sign's colour.
-        Dim a = If(Theme.Current.IsDark, Color.FromArgb(245, 125, 115), Color.FromArgb(200, 0, 0))
-        Dim b = If(Theme.Current.IsDark, Color.FromArgb(125, 175, 245), Color.FromArgb(0, 0, 200))
+        Dim plusColour = If(Theme.Current.IsDark, Color.FromArgb(245, 125, 115), Color.FromArgb(200, 0, 0))
+        Dim minusColour = If(Theme.Current.IsDark, Color.FromArgb(125, 175, 245), Color.FromArgb(0, 0, 200))
         For i = 0 To 1
             Dim eye = Input(i)
             Dim r = Fitting.Calculate(eye, _vd.Value)
@@ -292,7 +292,7 @@ Public Class FittingPage
             ' the two eyes together.
             _results(i) = r
 
-            Dim sphereCol = If(r.MeanSphereSpectacle > 0, a, If(r.MeanSphereSpectacle < 0, b, Color.Empty))
+            Dim sphereCol = If(r.MeanSphereSpectacle > 0, plusColour, If(r.MeanSphereSpectacle < 0, minusColour, Color.Empty))
             _msSpec(i).SetValue(Fitting.Power(r.MeanSphereSpectacle), sphereCol)
             _msOc(i).SetValue(Fitting.Power(r.MeanSphereOcular), sphereCol)
             _f1(i).SetValue(Fitting.Mm(r.F1), Nothing)
@@ -382,8 +382,8 @@ Public Class FittingPage
                 ' Adding Count keeps the index non-negative when Shift+Tab leaves the first box.
                 ' For example, (0 - 1 + 13) Mod 13 = 12, so focus wraps to the left eye's
                 ' rotation, and Tab from the last box wraps to 0.
-                Dim e = (i + If(keyData = Keys.Tab, 1, -1) + _order.Count) Mod _order.Count
-                _order(e).Focus()
+                Dim target = (i + If(keyData = Keys.Tab, 1, -1) + _order.Count) Mod _order.Count
+                _order(target).Focus()
                 Return True
             End If
         End If
@@ -396,51 +396,51 @@ Public Class FittingPage
     End Function
 
     Public Function ResultsText() As String
-        Dim r = New Text.StringBuilder
+        Dim sb = New Text.StringBuilder
         ' The timestamp uses the current culture, while the vertex distance below is written in
         ' invariant form.
-        r.AppendLine("Minerex Contact Lens Fitting Tool – " & Date.Now.ToString("g", Globalization.CultureInfo.CurrentCulture))
-        r.AppendLine()
+        sb.AppendLine("Minerex Contact Lens Fitting Tool – " & Date.Now.ToString("g", Globalization.CultureInfo.CurrentCulture))
+        sb.AppendLine()
         Dim r0 = _results(0), r1 = _results(1)
         Dim e0 = Input(0), e1 = Input(1)
-        r.AppendLine(Lang.Tr("Spectacle prescription") & ": " & Lang.Tr("R") & " " & Fitting.Prescription(e0) &
+        sb.AppendLine(Lang.Tr("Spectacle prescription") & ": " & Lang.Tr("R") & " " & Fitting.Prescription(e0) &
             "   " & Lang.Tr("L") & " " & Fitting.Prescription(e1) & "   (" & Lang.Tr("Vertex distance") & " " &
             _vd.Value.ToString("0", Globalization.CultureInfo.InvariantCulture) & " " & Lang.Tr("mm") & ")")
-        r.AppendLine(Lang.Tr("Keratometry") & ": " & Lang.Tr("R") & " " & Fitting.Mm(e0.K1) & " / " & Fitting.Mm(e0.K2) &
+        sb.AppendLine(Lang.Tr("Keratometry") & ": " & Lang.Tr("R") & " " & Fitting.Mm(e0.K1) & " / " & Fitting.Mm(e0.K2) &
             "   " & Lang.Tr("L") & " " & Fitting.Mm(e1.K1) & " / " & Fitting.Mm(e1.K2) & " " & Lang.Tr("mm"))
-        r.AppendLine()
+        sb.AppendLine()
         Dim kinds = New String() {Lang.Tr("Rigid gas permeable"), Lang.Tr("Soft spherical"), Lang.Tr("Soft toric")}
         For k = 0 To 2
-            r.AppendLine(kinds(k))
+            sb.AppendLine(kinds(k))
             For e = 0 To 1
-                Dim a = If(e = 0, r0, r1)
+                Dim result = If(e = 0, r0, r1)
                 Dim line As String
                 Select Case k
                     Case 0
-                        line = String.Format("{0} {1}   {2} {3}   {4}", Lang.Tr("BOZR"), Fitting.Mm(a.RgpBozr),
-                            Lang.Tr("TD"), Fitting.Mm(a.RgpDiameter), Fitting.Power(a.RgpPower))
+                        line = String.Format("{0} {1}   {2} {3}   {4}", Lang.Tr("BOZR"), Fitting.Mm(result.RgpBozr),
+                            Lang.Tr("TD"), Fitting.Mm(result.RgpDiameter), Fitting.Power(result.RgpPower))
                     Case 1
-                        line = String.Format("{0} {1}   {2} {3}   {4}", Lang.Tr("BOZR"), Fitting.Mm(a.SoftBozr),
-                            Lang.Tr("TD"), Fitting.Mm(a.SoftDiameter), Fitting.Power(a.SoftPower))
+                        line = String.Format("{0} {1}   {2} {3}   {4}", Lang.Tr("BOZR"), Fitting.Mm(result.SoftBozr),
+                            Lang.Tr("TD"), Fitting.Mm(result.SoftDiameter), Fitting.Power(result.SoftPower))
                     Case Else
                         ' The toric line repeats the soft BOZR and TD, followed by sphere /
                         ' cylinder × axis.
-                        line = String.Format("{0} {1}   {2} {3}   ", Lang.Tr("BOZR"), Fitting.Mm(a.SoftBozr),
-                            Lang.Tr("TD"), Fitting.Mm(a.SoftDiameter)) &
-                            String.Format("{0} / {1} × {2}", Fitting.Power(a.ToricSphere),
-                            Fitting.Cylinder(a.ToricCylinder), Fitting.Axis(a.ToricAxis))
-                        If a.ToricRotation <> 0 Then line &= "   (" &
-                            Lang.Tr("compensated for {0} rotation", Fitting.Rotation(a.ToricRotation)) & ")"
+                        line = String.Format("{0} {1}   {2} {3}   ", Lang.Tr("BOZR"), Fitting.Mm(result.SoftBozr),
+                            Lang.Tr("TD"), Fitting.Mm(result.SoftDiameter)) &
+                            String.Format("{0} / {1} × {2}", Fitting.Power(result.ToricSphere),
+                            Fitting.Cylinder(result.ToricCylinder), Fitting.Axis(result.ToricAxis))
+                        If result.ToricRotation <> 0 Then line &= "   (" &
+                            Lang.Tr("compensated for {0} rotation", Fitting.Rotation(result.ToricRotation)) & ")"
                 End Select
-                r.AppendLine("  " & If(e = 0, Lang.Tr("R"), Lang.Tr("L")) & "  " & line)
+                sb.AppendLine("  " & If(e = 0, Lang.Tr("R"), Lang.Tr("L")) & "  " & line)
             Next
         Next
         ' The RGP note is preceded by a blank line, and the soft note follows it directly.
-        If _rgpNote.Visible Then r.AppendLine().Append(_rgpNote.Text).AppendLine()
-        If _softNote.Visible Then r.AppendLine(_softNote.Text)
-        r.AppendLine()
-        r.AppendLine(Lang.Tr("Starting points only: confirm by trial fitting."))
-        Return r.ToString()
+        If _rgpNote.Visible Then sb.AppendLine().Append(_rgpNote.Text).AppendLine()
+        If _softNote.Visible Then sb.AppendLine(_softNote.Text)
+        sb.AppendLine()
+        sb.AppendLine(Lang.Tr("Starting points only: confirm by trial fitting."))
+        Return sb.ToString()
     End Function
 
     Public Sub CopyResults()

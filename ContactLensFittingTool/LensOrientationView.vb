@@ -55,8 +55,8 @@ Public Class LensOrientationView
             g.DrawLine(grid, cx - r, cy, cx + r, cy)
         End Using
 
-        Dim lensBrush = Color.FromArgb(If(p.IsDark, 50, 40), 79, 160, 214)
-        Using fill = New SolidBrush(lensBrush),
+        Dim lensColour = Color.FromArgb(If(p.IsDark, 50, 40), 79, 160, 214)
+        Using fill = New SolidBrush(lensColour),
               outline = New Pen(p.Ink, Math.Max(1.0F, d / 28.0F))
             g.FillEllipse(fill, cx - r, cy - r, d, d)
             g.DrawEllipse(outline, cx - r, cy - r, d, d)

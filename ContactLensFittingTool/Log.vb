@@ -1,6 +1,6 @@
 ''' <summary>
 ''' A tiny file logger. It is used for two purposes: it records the run-time
-''' errors that <see cref="CrashHandler"/> catches (so a crash can be investigated
+''' errors that <see cref="Program.ShowError"/> catches (so a crash can be investigated
 ''' afterwards), and it gives the Admin page a file to offer the user when they
 ''' want to send their program's activity to the developer.
 ''' 

@@ -47,14 +47,14 @@ Public NotInheritable Class OverRefraction
 
         ' The over refraction at the eye, each principal meridian taken to
         ' the ocular plane at the vertex distance
-        Dim plusSph As Double = over.Sphere
-        Dim plusCyl As Double = over.Cylinder
-        Dim oExBase As Double = Fitting.OcularPlane(plusSph, v)
+        Dim overSphere As Double = over.Sphere
+        Dim overCylinder As Double = over.Cylinder
+        Dim sphereAtEye As Double = Fitting.OcularPlane(overSphere, v)
         ' Each principal meridian is taken to the ocular plane on its own, and the cylinder is
         ' rebuilt as their difference, because vertexing a sphere and a cylinder apart gives a
         ' different answer.
-        Dim oExCyl As Double = Fitting.OcularPlane(plusSph + plusCyl, v) - oExBase
-        result.OverRefractionAtEye = New SphCyl(oExBase, oExCyl, over.Axis)
+        Dim cylinderAtEye As Double = Fitting.OcularPlane(overSphere + overCylinder, v) - sphereAtEye
+        result.OverRefractionAtEye = New SphCyl(sphereAtEye, cylinderAtEye, over.Axis)
 
         ' The axis the old lens now sits at on the eye, turned against its rotation
         result.AxisOnEye = Fitting.CompensatedAxis(lens.Axis, -lens.Rotation)

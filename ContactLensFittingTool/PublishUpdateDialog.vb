@@ -606,15 +606,15 @@ Public Class PublishUpdateDialog
             End If
 
             ' What counts is the version in the built program's file.
-            Dim builtDll = Path.Combine(outDir, "ContactLensFittingTool.exe")
-            If Not File.Exists(builtDll) Then
+            Dim builtExe = Path.Combine(outDir, "ContactLensFittingTool.exe")
+            If Not File.Exists(builtExe) Then
                 Warn("Publishing did not produce ContactLensFittingTool.exe in " & outDir)
                 Return
             End If
             ' The assembly version of the published file has the final say. Any difference stops
             ' here, before the installer is built, so no .msi is packaged with the wrong version.
             Dim builtVersion = UpdateService.Normalise(
-                AssemblyName.GetAssemblyName(builtDll).Version)
+                AssemblyName.GetAssemblyName(builtExe).Version)
             If builtVersion <> v Then
                 Warn($"The program was built as version {UpdateService.VersionText(builtVersion)}, " &
                      $"not {versionText}. Nothing was published.")

@@ -119,9 +119,9 @@ Public Class SettingsNavItem
             Dim h = Height - LogicalToDeviceUnits(16)
             ' The bar is Height - 16 logical px tall and centred vertically. A 40 px item gets
             ' a 24 px bar starting at y 8.
-            Using pa = Theme.RoundedRect(New RectangleF(LogicalToDeviceUnits(2), (Height - h) / 2.0F, LogicalToDeviceUnits(3), h), 1.5F)
+            Using bar = Theme.RoundedRect(New RectangleF(LogicalToDeviceUnits(2), (Height - h) / 2.0F, LogicalToDeviceUnits(3), h), 1.5F)
                 Using b As New SolidBrush(Theme.Primary)
-                    g.FillPath(b, pa)
+                    g.FillPath(b, bar)
                 End Using
             End Using
         End If

@@ -559,9 +559,9 @@ Public Module Theme
     Public Sub StyleMenu(ByVal menu As ToolStrip)
         ' The colour table reads Theme on every property get, so the renderer's colours follow
         ' Current. The BackColor and ForeColor set below are snapshots.
-        Dim rounded As New ToolStripProfessionalRenderer(New MenuColours)
-        rounded.RoundedEdges = False
-        menu.Renderer = rounded
+        Dim renderer As New ToolStripProfessionalRenderer(New MenuColours)
+        renderer.RoundedEdges = False
+        menu.Renderer = renderer
         menu.BackColor = Surface
         menu.ForeColor = Ink
         For Each item As ToolStripItem In menu.Items
@@ -573,9 +573,9 @@ Public Module Theme
         item.ForeColor = Ink
         Dim dd As ToolStripDropDownItem = TryCast(item, ToolStripDropDownItem)
         If dd Is Nothing Then Return
-        Dim sub_ As New ToolStripProfessionalRenderer(New MenuColours)
-        sub_.RoundedEdges = False
-        dd.DropDown.Renderer = sub_
+        Dim dropDownRenderer As New ToolStripProfessionalRenderer(New MenuColours)
+        dropDownRenderer.RoundedEdges = False
+        dd.DropDown.Renderer = dropDownRenderer
         dd.DropDown.BackColor = Surface
         dd.DropDown.ForeColor = Ink
         ' Each call adds another handler, so styling the same menu twice recolours the items twice

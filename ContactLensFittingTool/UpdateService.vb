@@ -139,7 +139,7 @@ Public NotInheritable Class UpdateService
         Dim pid As Integer = Process.GetCurrentProcess().Id
         Dim programFile As String = If(Application.ExecutablePath, Path.Combine(AppContext.BaseDirectory, "ContactLensFittingTool.exe"))
         Dim logFile As String = Path.Combine(UpdateService.DownloadFolder, "install.log")
-        Dim script_file As String = Path.Combine(UpdateService.DownloadFolder, "install-update.cmd")
+        Dim scriptFile As String = Path.Combine(UpdateService.DownloadFolder, "install-update.cmd")
 
         Dim script As New StringBuilder()
         script.AppendLine("@echo off")
@@ -153,10 +153,10 @@ Public NotInheritable Class UpdateService
         script.AppendLine($"start """" /wait msiexec.exe /i ""{msiFile}"" /passive /norestart /l*v ""{logFile}""")
         script.AppendLine($"if exist ""{programFile}"" start """" ""{programFile}""")
         ' cmd reads a script in the OEM code page, so paths with letters such as "ë" reach it intact.
-        File.WriteAllText(script_file, script.ToString(), Encoding.GetEncoding(Globalization.CultureInfo.CurrentCulture.TextInfo.OEMCodePage))
-        Log.Info($"Installing update {msiFile} (script {script_file})")
+        File.WriteAllText(scriptFile, script.ToString(), Encoding.GetEncoding(Globalization.CultureInfo.CurrentCulture.TextInfo.OEMCodePage))
+        Log.Info($"Installing update {msiFile} (script {scriptFile})")
 
-        Process.Start(New ProcessStartInfo("cmd.exe", $"/c ""{script_file}""") With {
+        Process.Start(New ProcessStartInfo("cmd.exe", $"/c ""{scriptFile}""") With {
             .UseShellExecute = False, .CreateNoWindow = True, .WindowStyle = ProcessWindowStyle.Hidden,
             .WorkingDirectory = UpdateService.DownloadFolder})
     End Sub
