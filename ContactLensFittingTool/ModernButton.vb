@@ -6,7 +6,7 @@ Public Class ModernButton
     Public Sub New()
         ' Full user painting: the base Button draws nothing of its own, so every state must be
         ' handled in OnPaint.
-        SetStyle(ControlStyles.AllPaintingInWmPaint Or ControlStyles.OptimizedDoubleBuffer Or ControlStyles.AllPaintingInWmPaint Or ControlStyles.UserPaint Or ControlStyles.ResizeRedraw Or ControlStyles.SupportsTransparentBackColor, True)
+        SetStyle(ControlStyles.AllPaintingInWmPaint Or ControlStyles.OptimizedDoubleBuffer Or ControlStyles.UserPaint Or ControlStyles.ResizeRedraw Or ControlStyles.SupportsTransparentBackColor, True)
         FlatStyle = FlatStyle.Flat
         FlatAppearance.BorderSize = 0
         Cursor = Cursors.Hand

@@ -105,7 +105,7 @@ Public NotInheritable Class SchemeTile
         ' The 1.5 inset and the 4 px shrink keep the 3 px selected ring inside the control,
         ' since a pen straddles the path. For example, Width 176 gives a card from 1.5 to
         ' 173.5, and the ring reaches 175.
-        Dim card As New RectangleF(1.5F, 1.5F, CSng(Width - 4), CSng(Height - footerHeight - 4))
+        Dim card As New RectangleF(1.5F, 1.5F, Width - 4, Height - footerHeight - 4)
         ' Selection outranks hover, which outranks the plain border.
         Dim borderColour As Color = If(_selected, Theme.Primary, If(_hover, Theme.Muted, Theme.Border))
         Using path As Drawing2D.GraphicsPath = Theme.RoundedRect(card, LogicalToDeviceUnits(8))
@@ -163,7 +163,7 @@ Public NotInheritable Class SchemeTile
                 g.FillRectangle(brush, content.X + 8, content.Y + 28, CInt(content.Width * 0.5), 3)
             End Using
             Using buttonPath As Drawing2D.GraphicsPath = Theme.RoundedRect(
-                    New RectangleF(CSng(content.X + 8), CSng(content.Bottom - 20), CSng(content.Width * 0.5F), 12.0F), 4.0F)
+                    New RectangleF(content.X + 8, content.Bottom - 20, content.Width * 0.5F, 12.0F), 4.0F)
                 Using brush As New SolidBrush(p.Primary)
                     g.FillPath(brush, buttonPath)
                 End Using

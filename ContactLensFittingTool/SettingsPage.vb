@@ -143,7 +143,7 @@ Public Class SettingsPage
         Get
             ' FindForm gives Nothing while the page is not yet on a form. Dialogs are then owned
             ' by the main window.
-            Return If(FindForm(), CType(_main, Form))
+            Return If(FindForm(), _main)
         End Get
     End Property
 

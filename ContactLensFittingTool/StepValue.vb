@@ -334,7 +334,7 @@ Public Class StepValue
         ' The border is drawn last so it sits over the arrow hover fill.
         Using path = Theme.RoundedRect(outline, radius)
             Using border = New Pen(If(Focused, p.Primary, If(_hover <> 0, p.Muted, p.Border)),
-                                   CSng(If(Focused, LogicalToDeviceUnits(2), 1)))
+                                   If(Focused, LogicalToDeviceUnits(2), 1))
                 g.DrawPath(border, path)
             End Using
         End Using

@@ -29,7 +29,7 @@ Public Class UpdateDialog
         _info = info
         SetTitle(Lang.Tr("Software update"), Program.ProductTitle)
         ClientSize = New Size(640, 470)
-        CType(Body, ScrollableControl).AutoScroll = False
+        Body.AutoScroll = False
 
         ' ---- Body: version(s), what is new and whether to check at start ----
         Dim layout As New TableLayoutPanel() With {.Dock = DockStyle.Fill, .ColumnCount = 1, .RowCount = 6}

@@ -25,27 +25,27 @@ Public NotInheritable Class UpdateService
 
     ''' <summary>The file name of the installer of the given version.</summary>
     Public Shared Function InstallerFileName(v As Version) As String
-        Return $"ContactLensFittingTool-Setup-{UpdateService.VersionText(v)}.msi"
+        Return $"ContactLensFittingTool-Setup-{VersionText(v)}.msi"
     End Function
 
     Public Shared ReadOnly Property UpdateUrl As String
         Get
             Dim fromSettings As String = Program.Settings?.UpdateUrl
             If Not String.IsNullOrWhiteSpace(fromSettings) Then Return fromSettings.Trim()
-            Return UpdateService.DefaultUpdateUrl
+            Return DefaultUpdateUrl
         End Get
     End Property
 
     ''' <summary>The version of the program that is running now.</summary>
     Public Shared ReadOnly Property CurrentVersion As Version
         Get
-            Return UpdateService.Normalise((If(Assembly.GetEntryAssembly(), GetType(UpdateService).Assembly)).GetName().Version)
+            Return Normalise(If(Assembly.GetEntryAssembly(), GetType(UpdateService).Assembly).GetName().Version)
         End Get
     End Property
 
     Public Shared ReadOnly Property CurrentVersionText As String
         Get
-            Return UpdateService.VersionText(UpdateService.CurrentVersion)
+            Return VersionText(CurrentVersion)
         End Get
     End Property
 
@@ -59,7 +59,7 @@ Public NotInheritable Class UpdateService
     ''' <summary>The version as text for screen and file names: the three meaningful parts and a
     ''' possible fourth only if there is one (so "1.2.3.0" shows as "1.2.3").</summary>
     Public Shared Function VersionText(v As Version) As String
-        Dim n As Version = UpdateService.Normalise(v)
+        Dim n As Version = Normalise(v)
         Return If(n.Revision <> 0, n.ToString(), $"{n.Major}.{n.Minor}.{n.Build}")
     End Function
 
@@ -67,7 +67,7 @@ Public NotInheritable Class UpdateService
     ''' reads as, or Nothing if the text is no version number at all.</summary>
     Public Shared Function ParseVersion(text As String) As Version
         Dim v As Version = Nothing
-        If Version.TryParse((If(text, "")).Trim().TrimStart("v"c, "V"c), v) Then Return UpdateService.Normalise(v)
+        If Version.TryParse(If(text, "").Trim().TrimStart("v"c, "V"c), v) Then Return Normalise(v)
         Return Nothing
     End Function
 
@@ -77,17 +77,17 @@ Public NotInheritable Class UpdateService
         Using doc As JsonDocument = JsonDocument.Parse(json)
             Dim r As JsonElement = doc.RootElement
             Dim info As New UpdateInfo() With {
-                .Version = UpdateService.ParseVersion(UpdateService.JStr(r, "version")),
-                .Released = UpdateService.JStr(r, "released"),
-                .FileName = UpdateService.JStr(r, "file"),
-                .Sha256 = UpdateService.JStr(r, "sha256").Replace(" ", "").ToUpperInvariant(),
-                .Notes = UpdateService.JStr(r, "notes")
+                .Version = ParseVersion(JStr(r, "version")),
+                .Released = JStr(r, "released"),
+                .FileName = JStr(r, "file"),
+                .Sha256 = JStr(r, "sha256").Replace(" ", "").ToUpperInvariant(),
+                .Notes = JStr(r, "notes")
             }
             Dim size As JsonElement
             If r.TryGetProperty("size", size) AndAlso size.ValueKind = JsonValueKind.Number Then info.Size = size.GetInt64()
             If info.Version Is Nothing Then Throw New InvalidDataException("update.json has no valid ""version""")
 
-            Dim url As String = UpdateService.JStr(r, "url")
+            Dim url As String = JStr(r, "url")
             If url <> "" Then
                 info.DownloadUrl = url
             ElseIf info.FileName <> "" Then
@@ -121,7 +121,7 @@ Public NotInheritable Class UpdateService
         If info.Size > 0 AndAlso size <> info.Size Then
             Throw New InvalidDataException(Lang.Tr("The downloaded file is the wrong size ({0:N0} bytes instead of {1:N0}). Please try again.", size, info.Size))
         End If
-        If info.Sha256 <> "" AndAlso UpdateService.FileSha256(file) <> info.Sha256 Then
+        If info.Sha256 <> "" AndAlso FileSha256(file) <> info.Sha256 Then
             Throw New InvalidDataException(Lang.Tr("The downloaded file does not match the published update (checksum differs). It has not been installed."))
         End If
     End Sub
@@ -138,8 +138,8 @@ Public NotInheritable Class UpdateService
     Public Shared Sub StartInstall(msiFile As String)
         Dim pid As Integer = Process.GetCurrentProcess().Id
         Dim programFile As String = If(Application.ExecutablePath, Path.Combine(AppContext.BaseDirectory, "ContactLensFittingTool.exe"))
-        Dim logFile As String = Path.Combine(UpdateService.DownloadFolder, "install.log")
-        Dim scriptFile As String = Path.Combine(UpdateService.DownloadFolder, "install-update.cmd")
+        Dim logFile As String = Path.Combine(DownloadFolder, "install.log")
+        Dim scriptFile As String = Path.Combine(DownloadFolder, "install-update.cmd")
 
         Dim script As New StringBuilder()
         script.AppendLine("@echo off")
@@ -158,23 +158,23 @@ Public NotInheritable Class UpdateService
 
         Process.Start(New ProcessStartInfo("cmd.exe", $"/c ""{scriptFile}""") With {
             .UseShellExecute = False, .CreateNoWindow = True, .WindowStyle = ProcessWindowStyle.Hidden,
-            .WorkingDirectory = UpdateService.DownloadFolder})
+            .WorkingDirectory = DownloadFolder})
     End Sub
 
     ''' <summary>Reads the manifest. A 20 second timeout and a GET that always lets past the
     ''' proxy cache, so that the check actually asks from the server.</summary>
     Public Shared Async Function ReadManifestAsync(Optional url As String = Nothing, Optional ct As Threading.CancellationToken = Nothing) As Task(Of UpdateInfo)
-        url = If(url, UpdateService.UpdateUrl)
-        Dim fetch As String = url & (If(url.Contains("?"), "&", "?")) & "t=" & DateTime.UtcNow.Ticks
+        url = If(url, UpdateUrl)
+        Dim fetch As String = url & If(url.Contains("?"), "&", "?") & "t=" & DateTime.UtcNow.Ticks
 
         Dim json As String
         Using linked As Threading.CancellationTokenSource = Threading.CancellationTokenSource.CreateLinkedTokenSource(ct)
             linked.CancelAfter(TimeSpan.FromSeconds(20))
-            Using response As HttpResponseMessage = Await UpdateService.Http.GetAsync(fetch, linked.Token)
+            Using response As HttpResponseMessage = Await Http.GetAsync(fetch, linked.Token)
                 json = Await response.EnsureSuccessStatusCode().Content.ReadAsStringAsync()
             End Using
         End Using
-        Return UpdateService.ParseManifest(json, url)
+        Return ParseManifest(json, url)
     End Function
 
     ''' <summary>Checks for an update: reads the manifest and answers whether the server holds a
@@ -182,20 +182,20 @@ Public NotInheritable Class UpdateService
     ''' (must not be measured once and saved, or a just performed update would leave the user
     ''' answering forever the same window on every start).</summary>
     Public Shared Async Function CheckAsync(Optional ct As Threading.CancellationToken = Nothing) As Task(Of UpdateInfo)
-        Dim info As UpdateInfo = Await UpdateService.ReadManifestAsync(Nothing, ct)
-        Log.Info($"Update check: server has {info.VersionText}, this is {UpdateService.CurrentVersionText}")
-        Return If(info.Version > UpdateService.CurrentVersion, info, Nothing)
+        Dim info As UpdateInfo = Await ReadManifestAsync(Nothing, ct)
+        Log.Info($"Update check: server has {info.VersionText}, this is {CurrentVersionText}")
+        Return If(info.Version > CurrentVersion, info, Nothing)
     End Function
 
     ''' <summary>Downloads the installer into the temp folder (size and checksum verified); the
     ''' other files of an old temp folder are left alone. Reports the percentage, if possible.</summary>
     Public Shared Async Function DownloadAsync(info As UpdateInfo, progress As IProgress(Of Integer), ct As Threading.CancellationToken) As Task(Of String)
-        Directory.CreateDirectory(UpdateService.DownloadFolder)
+        Directory.CreateDirectory(DownloadFolder)
 
-        Dim final As String = Path.Combine(UpdateService.DownloadFolder, Path.GetFileName(info.FileName))
+        Dim final As String = Path.Combine(DownloadFolder, Path.GetFileName(info.FileName))
         Dim tempFile As String = final & ".part"
 
-        Using response As HttpResponseMessage = Await UpdateService.Http.GetAsync(info.DownloadUrl, HttpCompletionOption.ResponseHeadersRead, ct)
+        Using response As HttpResponseMessage = Await Http.GetAsync(info.DownloadUrl, HttpCompletionOption.ResponseHeadersRead, ct)
             response.EnsureSuccessStatusCode()
             Dim total As Long = If(response.Content.Headers.ContentLength, info.Size)
 
@@ -220,7 +220,7 @@ Public NotInheritable Class UpdateService
 
         ' Vetted before it receives the final name: the true file is never, even for a moment,
         ' a damaged installer.
-        UpdateService.Verify(tempFile, info)
+        Verify(tempFile, info)
         If File.Exists(final) Then File.Delete(final)
         File.Move(tempFile, final)
         Return final
